@@ -1,0 +1,3 @@
+Partial Class TapahtumaDialog
+    Inherits Form
+End Class
