@@ -221,7 +221,7 @@ Friend MustInherit Class A4Piirtaja
             If sis = 0 Then loppusisennys = bullettiLev
             Dim rivi = ""
             Dim ekaSana = True
-            For Each sana In kappale.Trim.Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+            For Each sana In kappale.Trim.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim kokeilu = If(rivi = "", sana, rivi & " " & sana)
                 ' Lines after the first are also indented by the bullet width, so the text aligns
                 ' after the bullet.

@@ -299,7 +299,7 @@ Public Class AikajanaDialogi
                                                        .Perustiedot = perustiedot.Value}
       Dim tot As CalcEngine.KannattavuusArvio = CalcEngine.ArvioiKannattavuus(
         CalcEngine.KulurakenneHistoriasta(tayttoTila, 12))
-      t.Append($"• Toteutunut, viimeiset {tot.Rakenne.Kuukausia} kk: " &
+      t.Append($"• Toteutunut, viimeiset {tot.Rakenne.Months} kk: " &
                $"{CalcEngine.KulurakenneTeksti(tot.Rakenne, " · ")}." & c)
       t.Append($"  {tot.Title}. {tot.Selitys}" & c)
     End If

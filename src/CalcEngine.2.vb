@@ -1,16 +1,5 @@
 Partial Public Module CalcEngine
 
-    Public Const ALKOHOLI_LV_PER_LITRA_OLUT As Double = 290.0
-    Public Const ALKOHOLI_LV_PER_LITRA_VIINI As Double = 480.0
-    Public Const ALKOHOLI_LV_PER_LITRA_ALKOHOLI As Double = 550.0
-    Public Const ANNISKELU_MARKKINOINTI_KULU_TASO2 As Double = 500.0
-    Public Const ANNISKELU_MARKKINOINTI_KULU_TASO3 As Double = 1000.0
-    Public Const HENKILOSTO_MIN_PER_PAIKKA As Double = 200.0     ' €/paikka/kk perusvahvuuden tarve (brutto)
-    Public Const SOMEKAMPANJA_HINTA As Double = 3000.0
-    Public Const SISUSTUS_VIIHTYVYYS As Double = 10.0
-    Public Const KESALOMA_MAX_PV As Double = 24.0
-    Public Const LOMA_KK_MAX_PV As Double = 26.0
-    Public Const ENNUSTE_MARKKINOINTI_OLETUS As Double = 250.0
 
     ' -----------------------------------------------------------------------
     ' Ostovoima

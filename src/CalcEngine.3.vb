@@ -3,7 +3,6 @@ Partial Public Module CalcEngine
     ' === VAKIOT ===
     ' ========================================
 
-    Public Const HAVIKKI_MAKSIMI As Double = 0.14
 
     ' ========================================
     ' === KULUT JA TALOUS ===

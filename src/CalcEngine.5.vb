@@ -1,7 +1,7 @@
 Partial Public Module CalcEngine
 
     Function InvestointiMahdollinen(peli As PeliTila, tyyppi As Integer,
-                                    kierros As Integer) As (Boolean, String)
+                                    kierros As Integer) As (Mahdollinen As Boolean, Viesti As String)
         If kierros < 1 OrElse kierros > 60 Then
             Return (False, "Kuukausi on pelin ulkopuolella.")
         End If

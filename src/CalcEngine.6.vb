@@ -6,8 +6,6 @@ Imports System.Text
 
 Partial Public Module CalcEngine
 
-    Public Const BAARI_NORMI As Double = 12.0
-    Public Const VIIHTYVYYS_HAITTA_RAJA As Double = 70.0
 
     Public Function LaskeEnnustePuskuriSuositus(peli As PeliTila, Optional hintaKerroin As Double = 1.0, Optional markkinointiKulu As Double = 250.0) As Double
         Dim kassa As Double = peli.KassaYhteensa

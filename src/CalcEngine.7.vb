@@ -4,8 +4,6 @@ Imports System.Math
 
 Partial Public Module CalcEngine
 
-    Public Const ANNISKELU_MARKKINOINTI_KULU_TASO3 As Double = 1000.0
-    Public Const VIIHTYVYYS_HAITTA_RAJA As Double = 70.0
 
     ' =========================================================================
     ' TALOUSANALYYTIKON NÄKÖKULMA
@@ -608,5 +606,282 @@ Partial Public Module CalcEngine
         Public TyoTunnit As Double
         Public LaborEur As Double
     End Structure
+
+    Public Structure PeliTila
+        Public Perustiedot As RavintolaPerustiedot
+        Public Sijainti As SijaintiProfiili
+        Public Myyntirakenne As MyyntiRakenne
+        Public Kuljetus As KuljetusSopimus
+        Public Vuorolista As VuorolistaTiedot
+        ''' <summary>
+        ''' 60 slots, index (vuosi - 1) * 12 + kuukausi - 1. Vuosi = 0 marks an unplayed slot.
+        ''' </summary>
+        Public KuukausiHistoria As KuukausiTila()
+        Public Investoinnit As Investointi()
+        Public Tuloskortit As Tuloskortti()
+        Public Keskiostos As Double
+        Public KassaYhteensa As Double
+        Public MaineIndeksi As Double
+        Public Palvelutaso As Double
+        Public HygieniaIndeksi As Double
+        Public HenkilostoViihtyisyys As Double
+        Public KantaAsiakasKerroin As Double
+        Public OmaPaaoma As Double
+        Public VierasPaaoma As Double
+        Public Ostovelat As Double
+        Public KuljetusHinnanKorotus As Double
+        Public KuljetusSaamiset As Double
+        Public PuskuriSuositusAlussa As Double
+        Public AktiivinenVuosi As Integer
+        Public AktiivinenKuukausi As Integer
+        Public AnniskeluMarkkinointi As Integer
+        Public OmaPaaomaNegKk As Integer
+        Public KuljetusPaivat As Integer
+        Public KuljetusAktiivisiaKk As Integer
+        Public KuljetusTaukoKk As Integer
+        Public ToimintakieltoKk As Integer
+        Public ToimintakieltojaYhteensa As Integer
+        Public HygieniaHeikkoKk As Integer
+        Public LisalainojaMyonnetty As Integer
+        Public PaaomalainojaSaatu As Integer
+        Public AnniskeluOikeus As Boolean
+        Public KaupparekisteriIlmoitettu As Boolean
+        Public VuorolistaKaytossa As Boolean
+        Public KuljetusKaytossa As Boolean
+        Public KuljetusKayttoonottoMaksettu As Boolean
+        Public KuljetusAlustaLopettanut As Boolean
+        Public LahtoasetelmaMuutettu As Boolean
+        Public LahtoasetelmaNimi As String
+        Public LahtoasetelmaTunniste As String
+    End Structure
+
+    Public Structure RavintolaPerustiedot
+        Public Nimi As String
+        Public Konsepti As String
+        Public AsiakaspaikatSisalla As Integer
+        Public AsiakaspaikatTerassi As Integer
+        Public AukioloPaivatVk As Integer
+        Public LainanTakaisinmaksuKk As Integer
+        Public AukioloTunnitPv As Double
+        Public Vuokra As Double
+        Public AlkupaaomaMaara As Double
+        Public LainanMaara As Double
+        Public LainanKorko As Double
+        Public PalkkaYhteensa As Double
+        Public TuntityontekijatKk As Double
+        Public YEL As Double
+        Public EnergiaJaMuut As Double
+        Public OmavalvontaBudjetti As Double
+    End Structure
+
+    ''' <summary>
+    ''' One played month, written by AjaKuukausiKierros.
+    ''' </summary>
+    Public Structure KuukausiTila
+        Public Vuosi As Integer
+        Public Kuukausi As Integer
+        Public AsiakasMaaraKk As Integer
+        Public HalytysTaso As Integer
+        Public HygieniaHeikkoKk As Integer
+        Public KuljetusTilaukset As Integer
+        Public KuljetusSaliMenetys As Integer
+        Public PullonkaulaRooli As Integer
+        Public Toimintakielto As Boolean
+        Public ToimintakieltoAlkaa As Boolean
+        ''' <summary>
+        ''' "priima", "kunnossa", "puutteita" or "heikko".
+        ''' </summary>
+        Public HygieniaTulos As String
+        Public AlkoholiLVEur As Double
+        Public AnniskeluMenetettyMyyntiEur As Double
+        Public AnniskeluTuottoLisa As Double
+        Public AnniskeluValvontamaksuEur As Double
+        Public HavikkiEur As Double
+        Public HavikkiProsentti As Double
+        Public HenkilostoMitoitus As Double
+        Public HenkilostoViihtyisyys As Double
+        Public HygieniaIndeksi As Double
+        Public InvestoinnitEur As Double
+        Public InvestointiKulutEur As Double
+        Public KassaAlussa As Double
+        Public KassaLopussa As Double
+        Public KeittionKuormitus As Double
+        Public KeskiostosEur As Double
+        Public KiinteätKulutEur As Double
+        Public KuljetusKateEur As Double
+        Public KuljetusKomissioEur As Double
+        Public KuljetusKulutEur As Double
+        Public KuljetusLVEur As Double
+        Public KuljetusMyyntiEur As Double
+        Public KuljetusNettoEur As Double
+        Public KuljetusSaamisetLopussa As Double
+        Public KuljetusSaliMenetysKateEur As Double
+        Public KuljetusTulosEur As Double
+        Public KuljetusTyoEur As Double
+        Public KuukausiTulosEur As Double
+        Public LainanLyhennysEur As Double
+        Public LiikevaihtoBrutto As Double
+        Public LomaTunnit As Double
+        Public LomarahaEur As Double
+        Public MaineIndeksi As Double
+        Public MuutKulutEur As Double
+        Public MyyntiEur As Double
+        Public MyyntiKateEur As Double
+        Public OmaPaaomaKk As Double
+        Public OstovelatLopussa As Double
+        Public OstovelkienKiertoVrk As Double
+        Public Palvelutaso As Double
+        Public PoistotEur As Double
+        Public PuhdasAlkoholiLitrat As Double
+        Public TuntityoTunnit As Double
+        Public VierasPaaomaLopussa As Double
+        Public VuoroMitoitus As Double
+        Public VuoroPalkatEur As Double
+        Public VuoroTarjontaTunnit As Double
+        Public VuoroTarveTunnit As Double
+        Public VuoroTuntityoEur As Double
+    End Structure
+
+    Public Structure SijaintiProfiili
+        ''' <summary>
+        ''' "kantakaupunki", "kauppakeskus_iso", "kauppakeskus_lahio", "toimisto" or "lahio".
+        ''' </summary>
+        Public Tyyppi As String
+        Public OleskeluPotentiaali As Double
+        Public AnkkuriTeatteri As Boolean
+        Public AnkkuriKeikkapaikka As Boolean
+        Public AnkkuriYliopisto As Boolean
+        Public AnkkuriTyonantaja As Boolean
+        Public AnkkuriTuristi As Boolean
+        Public AnkkuriTerassi As Boolean
+        Public AnkkuriJoulumarkkinat As Boolean
+        Public AnkkuriUrheiluareena As Boolean
+        Public HairioRemontti As Boolean
+        Public HairioKatutyot As Boolean
+        Public HairioAnkkuriSuljettu As Boolean
+        Public HairioKilpailija As Boolean
+        Public HairioRaitiotie As Boolean
+
+        ''' <summary>
+        ''' The location's seasonal demand in round 1–60. Summer holidays go to the rounds where
+        ''' it is lowest.
+        ''' </summary>
+        Public Function KorkeaKysyntä(kierros As Integer) As Double
+            Return LaskeKausiKerroin(Me, (kierros - 1) \ 12 + 1, (kierros - 1) Mod 12 + 1)
+        End Function
+
+        ''' <summary>
+        ''' The same demand, read when the rest of the holidays go to the quietest round.
+        ''' </summary>
+        Public Function HiljainenKysyntä(kierros As Integer) As Double
+            Return KorkeaKysyntä(kierros)
+        End Function
+    End Structure
+
+    Public Structure VuorolistaTiedot
+        ''' <summary>
+        ''' Full-time staff by role: 0 kitchen, 1 floor, 2 bar, 3 supervisor. Nothing means no
+        ''' roster.
+        ''' </summary>
+        Public Kokoaikaiset As Integer()
+        ''' <summary>
+        ''' 240 slots, index rooli * 60 + kierros - 1.
+        ''' </summary>
+        Public LomaPaivat As Double()
+        Public Palkkataso As Double
+        ''' <summary>
+        ''' -1 follows the recommendation.
+        ''' </summary>
+        Public TuntityoTunnit As Double
+        Public SeuraaSuositusta As Boolean
+    End Structure
+
+    ''' <summary>
+    ''' Shares and margins are per cent, and the six shares sum to 100.
+    ''' </summary>
+    Public Structure MyyntiRakenne
+        Public RuokaOsuus As Double
+        Public AlkoholiOsuus As Double
+        Public OlutSiideriOsuus As Double
+        Public ViiniOsuus As Double
+        Public KahviVesiOsuus As Double
+        Public MuuOsuus As Double
+        Public RuokaKate As Double
+        Public AlkoholiKate As Double
+        Public OlutKate As Double
+        Public ViiniKate As Double
+        Public KahviKate As Double
+        Public MuuKate As Double
+    End Structure
+
+    Public Structure KuljetusSopimus
+        ''' <summary>
+        ''' One of the KULJETUS_* models, 0 for none.
+        ''' </summary>
+        Public Malli As Integer
+        Public TilauksiaPaivassa As Double
+        Public TilausKeskiostos As Double
+        Public PakkausKulu As Double
+        Public KannibalisaatioProsentti As Double
+        Public HinnanKorotusProsentti As Double
+        Public TilitysviiveVrk As Double
+        Public KomissioProsentti As Double
+        Public NakyvyysProsentti As Double
+        Public KuljetusKuluTilaus As Double
+        Public ToimitusmaksuTulo As Double
+        Public OmaKuljetusKiinteaKk As Double
+        Public MaksuliikenneProsentti As Double
+        Public KuukausiMaksu As Double
+        Public KayttoonottoMaksu As Double
+    End Structure
+
+    ''' <summary>
+    ''' Built by LaskeVuorot and not saved. The arrays hold one value per role.
+    ''' </summary>
+    Public Structure VuoroLaskelma
+        Public Tarve As Double()
+        Public Tarjonta As Double()
+        Public TuntityoRooleittain As Double()
+        Public LomaTunnit As Double()
+        Public KokoaikaisetBrutto As Double
+        Public Lomaraha As Double
+        Public TuntityoBrutto As Double
+        Public TuntityoTunnit As Double
+        Public Mitoitus As Double
+        Public EsimiesKattavuus As Double
+        Public VuoroKapasiteetti As Double
+        Public PullonkaulaRooli As Integer
+        Public SaliHoitaaBaarin As Boolean
+    End Structure
+
+    Public Structure MaineErittely
+        Public Palvelu As Double
+        Public Hygienia As Double
+        Public Viihtyvyys As Double
+        Public Hinta As Double
+        Public Tavoite As Double
+    End Structure
+
+    ''' <summary>
+    ''' The engine and the timeline name the same kinds differently, so each value has both names.
+    ''' </summary>
+    Public Enum InvestointiTyyppi As Integer
+        Jattiperunapannu = INV_KEITTIOLAITE
+        Terassi = INV_TERASSIKALUSTEET
+        Markkinointikampanja = INV_SOMEKAMPANJA
+        Lasielementti = INV_SOMEKAMPANJA
+        Remontti = INV_SISUSTUS
+        Anniskeluoikeudet = INV_ANNISKELU
+        Anniskelulupareservi = INV_ANNISKELU
+    End Enum
+
+    Public Enum TapahtumaLaji As Integer
+        IkiAikainen = AIKAJANA_PYSYVA
+        TalviAjaTokaisee = AIKAJANA_TOISTUVA
+    End Enum
+
+    Public Enum ToimitusMalli As Integer
+        EiKuljetusta = KULJETUS_EI
+    End Enum
 
 End Module

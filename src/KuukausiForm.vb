@@ -1605,7 +1605,7 @@ Partial Public Class KuukausiForm
         _edellinenHalytysTaso = tila.HalytysTaso
         Select Case tila.HalytysTaso
             Case 0
-                Dim kierros = (tila.Year - 1) * 12 + tila.Month
+                Dim kierros = (tila.Vuosi - 1) * 12 + tila.Kuukausi
                 Dim tappiot = PerakkaisetTappiot(_peli.KuukausiHistoria, kierros)
                 ' These are months of fixed costs covered by cash. For example, 24 000 € ÷ 8 000 €
                 ' = 3.0. The divisor is at least 1, so zero costs cannot divide by zero.
@@ -1768,14 +1768,14 @@ Partial Public Class KuukausiForm
         Dim analyysi = LaskeKonkurssiAnalyysi(_peli.KuukausiHistoria, _peli.Perustiedot, Aloituskassa(_peli),
                                               PerustamisvaiheenPuskuriSuositus(_peli), _peli.Sijainti,
                                               HenkilostokuluOsuus(_peli))
-        Dim etukateen = analyysi.GetValueOrDefault("EtukateenSelvitettavaa", "")
-        Dim yel = analyysi.GetValueOrDefault("YELHuomio", "")
-        Dim toimintakielto = analyysi.GetValueOrDefault("ToimintakieltoHuomio", "")
+        Dim etukateen = If(analyysi.ContainsKey("EtukateenSelvitettavaa"), analyysi("EtukateenSelvitettavaa"), "")
+        Dim yel = If(analyysi.ContainsKey("YELHuomio"), analyysi("YELHuomio"), "")
+        Dim toimintakielto = If(analyysi.ContainsKey("ToimintakieltoHuomio"), analyysi("ToimintakieltoHuomio"), "")
         MessageBox.Show(
             ("KONKURSSI — Kassa on tyhjentynyt." & vbLf & vbLf &
              "Toimintakuukausia selvitty: " & analyysi("SelviytyiKuukausia") & " / 60 (konkurssi " & analyysi("PelattujaKuukausia") & ". kuukautena)" & vbLf &
              "Tappiollisia kuukausia: " & analyysi("TappiokKuukausia") & " / " & analyysi("PelattujaKuukausia") & vbLf &
-             "Keskimääräinen tappio: " & analyysi.GetValueOrDefault("KeskimaaraineenTappio", "—") & vbLf & vbLf &
+             "Keskimääräinen tappio: " & If(analyysi.ContainsKey("KeskimaaraineenTappio"), analyysi("KeskimaaraineenTappio"), "—") & vbLf & vbLf &
              "Suurin virhe: " & analyysi("SuurinVirhe") & vbLf & vbLf &
              analyysi("OlisitSelviytynyt") & vbLf & vbLf &
              If(toimintakielto <> "", "Lisäksi: " & toimintakielto & vbLf & vbLf, "") &
@@ -1792,7 +1792,7 @@ Partial Public Class KuukausiForm
     ' ============================================================
     Private Sub NaytaTulos(tila As KuukausiTila)
         lblAsiakasMaaraArvo.Text = tila.AsiakasMaaraKk.ToString("N0") & " hlö"
-        lblMyyntiArvo.Text = tila.SalesEur.ToString("N0") & " €"
+        lblMyyntiArvo.Text = tila.MyyntiEur.ToString("N0") & " €"
         lblLVArvo.Text = tila.LiikevaihtoBrutto.ToString("N0") & " €"
         lblKateArvo.Text = tila.MyyntiKateEur.ToString("N0") & " €"
         lblKuluArvo.Text = tila.KiinteätKulutEur.ToString("N0") & " €"
@@ -1928,10 +1928,10 @@ Partial Public Class KuukausiForm
         Dim viimeisin = (_peli.AktiivinenVuosi - 1) * 12 + _peli.AktiivinenKuukausi - 1
         Dim kassat As New List(Of Double)
         ' This reads up to 13 slots, from viimeisin − 12 to viimeisin. Slots that have not run
-        ' have Year 0 and are skipped, and the list is trimmed to the last 12. For example, in
+        ' have Vuosi 0 and are skipped, and the list is trimmed to the last 12. For example, in
         ' year 2, month 8, slots 7..19 are read.
         For i = Math.Max(0, viimeisin - 12) To viimeisin
-            If i < _peli.KuukausiHistoria.Length AndAlso _peli.KuukausiHistoria(i).Year > 0 Then
+            If i < _peli.KuukausiHistoria.Length AndAlso _peli.KuukausiHistoria(i).Vuosi > 0 Then
                 kassat.Add(_peli.KuukausiHistoria(i).KassaLopussa)
             End If
         Next

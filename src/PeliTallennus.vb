@@ -177,9 +177,9 @@ Public Module PeliTallennus
             For i = 0 To p.Investoinnit.Length - 1
                 ' Only investments whose Kierros lies beyond the played months are filled in,
                 ' so months already played are left as they were.
-                If p.Investoinnit(i).Tyyppi = 5 AndAlso p.Investoinnit(i).KuluOsa = 0 AndAlso
+                If p.Investoinnit(i).Kind = 5 AndAlso p.Investoinnit(i).ExpensePart = 0 AndAlso
                p.Investoinnit(i).Kierros > pelatut Then
-                    p.Investoinnit(i).KuluOsa = 1230
+                    p.Investoinnit(i).ExpensePart = 1230
                 End If
             Next
         End If

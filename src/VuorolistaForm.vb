@@ -452,9 +452,9 @@ Public Class VuorolistaForm
             ' Played months come from history, and only rounds before _alkuKierros are read from
             ' it.
             For kk = vAlku To Math.Min(vLoppu, _alkuKierros - 1)
-                ' Entries beyond the history array, or with Year 0 or less, are skipped.
+                ' Entries beyond the history array, or with Vuosi 0 or less, are skipped.
                 If kk <= peli.KuukausiHistoria.Length AndAlso
-                   peli.KuukausiHistoria(kk - 1).Year > 0 Then
+                   peli.KuukausiHistoria(kk - 1).Vuosi > 0 Then
                     k.Lisaa(KuukaudenKulurakenne(peli.KuukausiHistoria(kk - 1), peli.Perustiedot))
                 End If
             Next
