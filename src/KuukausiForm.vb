@@ -855,13 +855,13 @@ Partial Public Class KuukausiForm
         Me.AutoScaleMode =
             Windows.Forms.AutoScaleMode.None
 
-        Alusta(peli)
         ' The pipeline is copied only when it has exactly two entries. Any other input leaves both
-        ' slots at 0.
+        ' slots at 0. It is copied before Alusta, whose autosave and forecast read it.
         If markkinointiPutki IsNot Nothing AndAlso markkinointiPutki.Length = 2 Then
             _markkinointiPutki(0) = markkinointiPutki(0)
             _markkinointiPutki(1) = markkinointiPutki(1)
         End If
+        Alusta(peli)
     End Sub
 
     ''' <summary>Rakentaa tallennustiedoston nykytilasta tallennusta tai automaattitallennusta varten.
@@ -1195,8 +1195,10 @@ Partial Public Class KuukausiForm
         AddHandler btnSeuraava.Click, AddressOf BtnSeuraavaKk_Click
         ' This finds the bottom bar as the last Panel in the form's Controls. Panels are added in
         ' the order top bar, decisions, results, bottom bar, so adding any Panel to the form after
-        ' pnlAla would send this button to the wrong place.
+        ' pnlAla would send this button to the wrong place. Controls.Add puts it at the back, so
+        ' it is brought to the front over the run button.
         pnlYla.Parent.Controls.OfType(Of Panel)().LastOrDefault()?.Controls.Add(btnSeuraava)
+        btnSeuraava.BringToFront()
     End Sub
 
     Private Sub BtnSeuraavaKk_Click(sender As Object, e As EventArgs)

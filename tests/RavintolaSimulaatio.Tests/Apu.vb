@@ -1,0 +1,174 @@
+Imports System.Reflection
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs every form test on one UI thread, as the program does, and answers the modal windows that
+''' would wait for a person: message boxes, TapahtumaDialog, the file dialogs and the program's own
+''' dialogs.
+''' </summary>
+Public Module Apu
+
+    Private ReadOnly _kasitellyt As New HashSet(Of Form)
+    Private _dialoginVirhe As Exception
+
+    ''' <summary>
+    ''' Answers in order. A message box takes a DialogResult from the head (else its first button),
+    ''' TapahtumaDialog an Integer (else option 0), a file dialog a String path (Nothing cancels),
+    ''' and any other modal form an Action(Of Form) (else it is closed).
+    ''' </summary>
+    Public ReadOnly Vastaukset As New Queue(Of Object)
+    ''' <summary>The texts of the message boxes shown since the test began.</summary>
+    Public ReadOnly Viestit As New List(Of String)
+    ''' <summary>The types of the program's own modal windows shown since the test began.</summary>
+    Public ReadOnly Dialogit As New List(Of Type)
+
+    ''' <summary>
+    ''' Runs the test body on a UI thread of its own, from a clean start. After Application.Exit a
+    ''' thread's message loop is over, so each test gets a new thread.
+    ''' </summary>
+    Public Sub Aja(testi As Action)
+        Dim virhe As Exception = Nothing
+        Dim saie As New Thread(
+            Sub()
+                Viestit.Clear()
+                Dialogit.Clear()
+                _kasitellyt.Clear()
+                _dialoginVirhe = Nothing
+                ' Only the tests' own home folder (testit.runsettings) is emptied.
+                If PeliTallennus.Kansio.StartsWith(IO.Path.GetTempPath()) AndAlso IO.Directory.Exists(PeliTallennus.Kansio) Then
+                    IO.Directory.Delete(PeliTallennus.Kansio, True)
+                End If
+                PerustamisLuonnos.Tyhjenna()
+                PeliTallennus.LadattuMuokatusta = False
+                GetType(PeliTallennus).Assembly.GetType("RavintolaSimulaatio.Sovellus").
+                    GetField("_suljetaan", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, False)
+                ' The thread's message queue is made first: under Mono a timer started on a thread
+                ' without one does not tick once another thread has called Application.Exit.
+                Application.DoEvents()
+                Dim ajastin As New System.Windows.Forms.Timer With {.Interval = 25}
+                AddHandler ajastin.Tick, AddressOf Vastaa
+                ajastin.Start()
+                Try
+                    testi()
+                    If _dialoginVirhe IsNot Nothing Then Throw _dialoginVirhe
+                Catch ex As Exception
+                    virhe = ex
+                Finally
+                    ajastin.Stop()
+                    ajastin.Dispose()
+                    For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                        f.Hide()
+                        f.Dispose()
+                    Next
+                    Vastaukset.Clear()
+                End Try
+            End Sub) With {.IsBackground = True}
+        saie.SetApartmentState(ApartmentState.STA)
+        saie.Start()
+        If Not saie.Join(TimeSpan.FromMinutes(3)) Then Throw New TimeoutException("Testi jäi odottamaan.")
+        If virhe IsNot Nothing Then Throw New Exception(virhe.ToString(), virhe)
+    End Sub
+
+    Private Function Seuraava(Of T)(ByRef vastaus As T) As Boolean
+        If Vastaukset.Count = 0 OrElse Not (TypeOf Vastaukset.Peek() Is T OrElse Vastaukset.Peek() Is Nothing) Then Return False
+        vastaus = DirectCast(Vastaukset.Dequeue(), T)
+        Return True
+    End Function
+
+    Private Sub Vastaa(sender As Object, e As EventArgs)
+        Dim f = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
+        If f Is Nothing OrElse _kasitellyt.Contains(f) Then Return
+        _kasitellyt.Add(f)
+        Try
+            Vastaa(f)
+        Catch ex As Exception
+            ' A failure inside a dialog fails the test instead of leaving the dialog waiting.
+            If _dialoginVirhe Is Nothing Then _dialoginVirhe = ex
+            If Not f.IsDisposed AndAlso f.Visible Then f.Close()
+        End Try
+    End Sub
+
+    Private Sub Vastaa(f As Form)
+        Select Case f.GetType().Name
+            Case "MessageBoxForm"
+                Viestit.Add(Kentta(Of String)(f, "msgbox_text"))
+                If Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is DialogResult Then
+                    f.DialogResult = DirectCast(Vastaukset.Dequeue(), DialogResult)
+                Else
+                    Kentta(Of Button())(f, "buttons")(0).PerformClick()
+                End If
+            Case "DialogForm"
+                Dim polku As String = Nothing
+                Seuraava(polku)
+                Dim dlg = Kentta(Of FileDialog)(f, "owner", GetType(CommonDialog).GetNestedType("DialogForm", BindingFlags.NonPublic))
+                If polku Is Nothing Then
+                    Kentta(Of Button)(dlg, "cancelButton", GetType(FileDialog)).PerformClick()
+                Else
+                    Kentta(Of ComboBox)(dlg, "fileNameComboBox", GetType(FileDialog)).Text = polku
+                    Kentta(Of Button)(dlg, "openSaveButton", GetType(FileDialog)).PerformClick()
+                End If
+            Case Else
+                Dialogit.Add(f.GetType())
+                If TypeOf f Is TapahtumaDialog Then
+                    Dim n As Integer = 0
+                    If Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is Integer Then n = CInt(Vastaukset.Dequeue())
+                    Kaikki(Of Button)(f)(n).PerformClick()
+                    Return
+                End If
+                Dim toimi As Action(Of Form) = Nothing
+                If Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is Action(Of Form) Then toimi = DirectCast(Vastaukset.Dequeue(), Action(Of Form))
+                If toimi IsNot Nothing Then toimi(f)
+                If f.Visible Then f.Close()
+        End Select
+    End Sub
+
+    ''' <summary>Queues work to do inside the next modal form of the program.</summary>
+    Public Sub Dialogissa(toimi As Action(Of Form))
+        Vastaukset.Enqueue(toimi)
+    End Sub
+
+    ''' <summary>Processes pending window messages, timers included, for a while.</summary>
+    Public Sub Odota(ms As Integer)
+        Dim kello = Diagnostics.Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            Thread.Sleep(5)
+        Loop While kello.ElapsedMilliseconds < ms
+    End Sub
+
+    ''' <summary>All controls of the type under the root, in tree order.</summary>
+    Public Function Kaikki(Of T As Control)(juuri As Control) As List(Of T)
+        Dim tulos As New List(Of T)
+        For Each c As Control In juuri.Controls
+            If TypeOf c Is T Then tulos.Add(DirectCast(c, T))
+            tulos.AddRange(Kaikki(Of T)(c))
+        Next
+        Return tulos
+    End Function
+
+    ''' <summary>The control of the type whose text starts with the given text.</summary>
+    Public Function Etsi(Of T As Control)(juuri As Control, alku As String) As T
+        Return Kaikki(Of T)(juuri).Last(Function(c) c.Text.StartsWith(alku))
+    End Function
+
+    ''' <summary>Clicks the button whose text starts with the given text, as a person would.</summary>
+    Public Sub Klikkaa(juuri As Control, alku As String)
+        Dim b = Etsi(Of Button)(juuri, alku)
+        Assert.True(b.Enabled AndAlso b.Visible, "'" & alku & "' ei ole käytettävissä")
+        b.PerformClick()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>A private field of the program's object, for the test to read.</summary>
+    Public Function Kentta(Of T)(olio As Object, nimi As String, Optional tyyppi As Type = Nothing) As T
+        Return DirectCast(If(tyyppi, olio.GetType()).GetField(nimi, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(olio), T)
+    End Function
+
+    ''' <summary>The single visible form of the type.</summary>
+    Public Function Nakyva(Of T As Form)() As T
+        Return Application.OpenForms.OfType(Of T)().Single(Function(f) f.Visible)
+    End Function
+
+End Module
