@@ -161,6 +161,16 @@ Public Module Apu
         Application.DoEvents()
     End Sub
 
+    ''' <summary>Clicks the entry of the open context menu whose text starts with the given text.</summary>
+    Public Sub Valikosta(alku As String)
+        Dim kaikki = DirectCast(GetType(ToolStripManager).GetField("toolstrips", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), IEnumerable)
+        Dim valikko = kaikki.Cast(Of Object)().
+            Select(Function(o) If(TypeOf o Is WeakReference, DirectCast(o, WeakReference).Target, o)).
+            OfType(Of ContextMenuStrip)().Last(Function(m) m.Visible)
+        valikko.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text.StartsWith(alku)).PerformClick()
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>A private field of the program's object, for the test to read.</summary>
     Public Function Kentta(Of T)(olio As Object, nimi As String, Optional tyyppi As Type = Nothing) As T
         Return DirectCast(If(tyyppi, olio.GetType()).GetField(nimi, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(olio), T)

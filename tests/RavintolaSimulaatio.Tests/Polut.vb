@@ -59,15 +59,6 @@ Public Module Polut
         Return Kentta(Of PeliTila)(lomake, "_peli")
     End Function
 
-    ''' <summary>Sets a number field of a form by the text of the label before it.</summary>
-    Public Sub AsetaLuku(juuri As Control, otsikko As String, arvo As Decimal)
-        Dim lbl = Etsi(Of Label)(juuri, otsikko)
-        Dim kentta = lbl.Parent.Controls.OfType(Of NumericUpDown)().
-            Where(Function(n) Math.Abs(n.Top - lbl.Top) <= 6 AndAlso n.Left > lbl.Left).
-            OrderBy(Function(n) n.Left).First()
-        kentta.Value = arvo
-    End Sub
-
     ''' <summary>A game built the way MyyntiRakenneForm hands it on to the delivery step.</summary>
     Public Function SuunniteltuPeli(Optional kassa As Double = 70000) As PeliTila
         Dim perustiedot As New RavintolaPerustiedot With {
