@@ -43,4 +43,77 @@ Public Class KuukausiTestit
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub VuorolistaMuutetaanKuukausinakymasta()
+        Aja(Sub()
+                Dim kuukausi = Kuukausinakyma()
+                Dim sali = Peli(kuukausi).Vuorolista.Kokoaikaiset(ROOLI_SALI)
+                Assert.Equal("Tuntityö (h/kk):", Etsi(Of Label)(kuukausi, "Tuntityö (h").Text)
+                Dialogissa(Sub(f)
+                               Assert.Equal(1, Kentta(Of Integer)(f, "_alkuKierros"))
+                               Kentta(Of NumericUpDown())(f, "_nudHenk")(ROOLI_SALI).Value = sali + 2
+                               Klikkaa(f, "Valmis")
+                           End Sub)
+                Klikkaa(kuukausi, "Vuorolista…")
+                Assert.Equal({GetType(VuorolistaForm)}, Dialogit)
+                Dim ennen = Peli(kuukausi)
+                Assert.Equal(sali + 2, ennen.Vuorolista.Kokoaikaiset(ROOLI_SALI))
+                Dim vanha = ennen
+                vanha.Vuorolista = KopioiVuorolista(ennen.Vuorolista)
+                vanha.Vuorolista.Kokoaikaiset(ROOLI_SALI) = sali
+                Klikkaa(kuukausi, "▶  Aja kuukausi")
+                ' The month is paid by the new roster.
+                Dim palkat = LaskeVuorot(ennen, 1, 1, 0, 0).KokoaikaisetBrutto
+                Assert.True(palkat > LaskeVuorot(vanha, 1, 1, 0, 0).KokoaikaisetBrutto)
+                Dim tila = Peli(kuukausi).KuukausiHistoria(0)
+                Assert.Equal(palkat + tila.LomarahaEur, tila.VuoroPalkatEur, 6)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub InvestointiSuunnitellaanVerrataanJaPerutaan()
+        Aja(Sub()
+                Dim kuukausi = Kuukausinakyma()
+                Dialogissa(Sub(f)
+                               Etsi(Of RadioButton)(f, "Keittiölaite").Checked = True
+                               Kentta(Of ComboBox)(f, "cmbKuukausi").SelectedIndex = 2
+                               Assert.StartsWith("Keittiölaite, maksu", Kentta(Of Label)(f, "lblVertailu").Text)
+                               Assert.NotNull(Kentta(Of KassaEnnusteKaavio)(f, "kaavio").Vertailu)
+                               Klikkaa(f, "3. Lisää suunnitelmaan")
+                               ' Added once only: the same purchase is now refused.
+                               Assert.False(Etsi(Of Button)(f, "3. Lisää suunnitelmaan").Enabled)
+                               Etsi(Of RadioButton)(f, "Some-kampanja").Checked = True
+                               Klikkaa(f, "3. Lisää suunnitelmaan")
+                               Dim lista = Kentta(Of ListView)(f, "lvSuunnitelma")
+                               lista.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "Some-kampanja").Selected = True
+                               Klikkaa(f, "Peru valittu")
+                               Assert.DoesNotContain(lista.Items.Cast(Of ListViewItem)(), Function(i) i.Text = "Some-kampanja")
+                               Klikkaa(f, "Valmis")
+                           End Sub)
+                Klikkaa(kuukausi, "Investoinnit…")
+                Dim laite = Peli(kuukausi).Investoinnit.Single(Function(i) i.Kind = INV_KEITTIOLAITE)
+                Assert.Equal(3, laite.Kierros)
+                Assert.DoesNotContain(Peli(kuukausi).Investoinnit, Function(i) i.Kind = INV_SOMEKAMPANJA)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AikajanaAvautuuKuukausinakymasta()
+        Aja(Sub()
+                Dim kuukausi = Kuukausinakyma()
+                Dim teksti As String = Nothing
+                Dim jana As AikajanaKontrolli = Nothing
+                Dialogissa(Sub(f)
+                               teksti = Kaikki(Of TextBox)(f).Single().Text
+                               jana = Kaikki(Of AikajanaKontrolli)(f).Single()
+                           End Sub)
+                Klikkaa(kuukausi, "Aikajana…")
+                Assert.Equal({GetType(AikajanaDialogi)}, Dialogit)
+                Assert.Equal(60, jana.Kuukausia)
+                Assert.Equal(24, jana.Ennuste.Count)
+                Assert.Contains("KANNATTAVUUS", teksti)
+                Assert.Contains("Nyt menossa: ", teksti)
+            End Sub)
+    End Sub
+
 End Class

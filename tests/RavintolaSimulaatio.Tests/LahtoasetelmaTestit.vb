@@ -18,8 +18,8 @@ Public Class LahtoasetelmaTestit
                                 Etsi(Of RadioButton)(k, "Oma kuljetus, tilaus alustalta").Checked = True
                                 Vastaukset.Enqueue(polku)
                                 Klikkaa(k, "💾 Tallenna lähtöasetelma…")
+                                Assert.Contains("Mukana vaiheet: 1 sijainti, 2 perustamistiedot, 3 myyntirakenne, 4 kotiinkuljetus.", Viestit.Last())
                             End Sub)
-                Assert.Contains("Mukana vaiheet: 1 sijainti, 2 perustamistiedot, 3 myyntirakenne, 4 kotiinkuljetus.", Viestit.Single())
             End Sub)
         Aja(Sub()
                 Dim tervetulo = Polut.Tervetulo()

@@ -43,8 +43,11 @@ Public Module Polut
         vaihe4?.Invoke(kuljetus)
         Klikkaa(kuljetus, "Aloita simulaatio")
         Dim kuukausi = Nakyva(Of KuukausiForm)()
-        ' The month screen asks about the serving licence when it is first shown.
+        ' The month screen asks about the serving licence when it is first shown (answered with
+        ' its first option). What was shown on the way is forgotten.
         Odota(100)
+        Viestit.Clear()
+        Dialogit.Clear()
         Return kuukausi
     End Function
 
