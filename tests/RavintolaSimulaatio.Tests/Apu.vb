@@ -54,7 +54,8 @@ Public Module Apu
                     testi()
                     If _dialoginVirhe IsNot Nothing Then Throw _dialoginVirhe
                 Catch ex As Exception
-                    virhe = ex
+                    ' A failure inside a dialog comes first: it is what left the test short.
+                    virhe = If(_dialoginVirhe, ex)
                 Finally
                     ajastin.Stop()
                     ajastin.Dispose()
@@ -81,13 +82,18 @@ Public Module Apu
         Dim f = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
         If f Is Nothing OrElse _kasitellyt.Contains(f) Then Return
         _kasitellyt.Add(f)
-        Try
-            Vastaa(f)
-        Catch ex As Exception
-            ' A failure inside a dialog fails the test instead of leaving the dialog waiting.
-            If _dialoginVirhe Is Nothing Then _dialoginVirhe = ex
-            If Not f.IsDisposed AndAlso f.Visible Then f.Close()
-        End Try
+        ' Answered from the dialog's own message loop, not inside the tick: under Mono a timer
+        ' does not tick again while its handler runs, and the answer may open another dialog.
+        f.BeginInvoke(New MethodInvoker(
+            Sub()
+                Try
+                    Vastaa(f)
+                Catch ex As Exception
+                    ' A failure inside a dialog fails the test instead of leaving it waiting.
+                    If _dialoginVirhe Is Nothing Then _dialoginVirhe = ex
+                    If Not f.IsDisposed AndAlso f.Visible Then f.Close()
+                End Try
+            End Sub))
     End Sub
 
     Private Sub Vastaa(f As Form)
@@ -100,9 +106,15 @@ Public Module Apu
                     Kentta(Of Button())(f, "buttons")(0).PerformClick()
                 End If
             Case "DialogForm"
+                Dim yleinen = Kentta(Of CommonDialog)(f, "owner", GetType(CommonDialog).GetNestedType("DialogForm", BindingFlags.NonPublic))
+                Dim dlg = TryCast(yleinen, FileDialog)
+                If dlg Is Nothing Then
+                    ' Another common dialog, such as the print dialog.
+                    Muu(f, yleinen.GetType())
+                    Return
+                End If
                 Dim polku As String = Nothing
                 Seuraava(polku)
-                Dim dlg = Kentta(Of FileDialog)(f, "owner", GetType(CommonDialog).GetNestedType("DialogForm", BindingFlags.NonPublic))
                 If polku Is Nothing Then
                     Kentta(Of Button)(dlg, "cancelButton", GetType(FileDialog)).PerformClick()
                 Else
@@ -110,18 +122,24 @@ Public Module Apu
                     Kentta(Of Button)(dlg, "openSaveButton", GetType(FileDialog)).PerformClick()
                 End If
             Case Else
-                Dialogit.Add(f.GetType())
                 If TypeOf f Is TapahtumaDialog Then
+                    Dialogit.Add(f.GetType())
                     Dim n As Integer = 0
                     If Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is Integer Then n = CInt(Vastaukset.Dequeue())
                     Kaikki(Of Button)(f)(n).PerformClick()
-                    Return
+                Else
+                    Muu(f, f.GetType())
                 End If
-                Dim toimi As Action(Of Form) = Nothing
-                If Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is Action(Of Form) Then toimi = DirectCast(Vastaukset.Dequeue(), Action(Of Form))
-                If toimi IsNot Nothing Then toimi(f)
-                If f.Visible Then f.Close()
         End Select
+    End Sub
+
+    ''' <summary>Any other modal window: the queued action runs in it, then it is closed.</summary>
+    Private Sub Muu(f As Form, tyyppi As Type)
+        Dialogit.Add(tyyppi)
+        Dim toimi As Action(Of Form) = Nothing
+        If Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is Action(Of Form) Then toimi = DirectCast(Vastaukset.Dequeue(), Action(Of Form))
+        If toimi IsNot Nothing Then toimi(f)
+        If f.Visible Then f.Close()
     End Sub
 
     ''' <summary>Queues work to do inside the next modal form of the program.</summary>
@@ -150,7 +168,7 @@ Public Module Apu
 
     ''' <summary>The control of the type whose text starts with the given text.</summary>
     Public Function Etsi(Of T As Control)(juuri As Control, alku As String) As T
-        Return Kaikki(Of T)(juuri).Last(Function(c) c.Text.StartsWith(alku))
+        Return Kaikki(Of T)(juuri).First(Function(c) c.Text.StartsWith(alku))
     End Function
 
     ''' <summary>Clicks the button whose text starts with the given text, as a person would.</summary>
@@ -170,6 +188,38 @@ Public Module Apu
         valikko.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text.StartsWith(alku)).PerformClick()
         Application.DoEvents()
     End Sub
+
+    ''' <summary>
+    ''' Renders the pages of a print preview's document through the document's own handlers, as a
+    ''' previewing printer would (this machine has no printer for the preview to use), and returns
+    ''' how many pages had something drawn on them.
+    ''' </summary>
+    Public Function Esikatselusivut(esikatselu As Form) As Integer
+        Dim doc = DirectCast(esikatselu, PrintPreviewDialog).Document
+        doc.PrintController = New Drawing.Printing.PreviewPrintController()
+        Dim tyyppi = GetType(Drawing.Printing.PrintDocument)
+        tyyppi.GetMethod("OnBeginPrint", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(doc, {New Drawing.Printing.PrintEventArgs()})
+        Dim sivuja = 0
+        Do
+            Using kuva As New Bitmap(827, 1169), g = Graphics.FromImage(kuva)
+                g.Clear(Color.White)
+                Dim a As New Drawing.Printing.PrintPageEventArgs(g, New Rectangle(50, 50, 727, 1069), New Rectangle(0, 0, 827, 1169), New Drawing.Printing.PageSettings())
+                tyyppi.GetMethod("OnPrintPage", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(doc, {a})
+                If Kuvassa(kuva) Then sivuja += 1
+                If Not a.HasMorePages OrElse sivuja > 20 Then Return sivuja
+            End Using
+        Loop
+    End Function
+
+    ''' <summary>Whether anything but white was drawn on the image.</summary>
+    Public Function Kuvassa(kuva As Bitmap) As Boolean
+        For x = 0 To kuva.Width - 1 Step 7
+            For y = 0 To kuva.Height - 1 Step 7
+                If kuva.GetPixel(x, y).ToArgb() <> Color.White.ToArgb() Then Return True
+            Next
+        Next
+        Return False
+    End Function
 
     ''' <summary>A private field of the program's object, for the test to read.</summary>
     Public Function Kentta(Of T)(olio As Object, nimi As String, Optional tyyppi As Type = Nothing) As T
