@@ -26,9 +26,10 @@ Public Module Apu
 
     ''' <summary>
     ''' Runs the test body on a UI thread of its own, from a clean start. After Application.Exit a
-    ''' thread's message loop is over, so each test gets a new thread.
+    ''' thread's message loop is over, so each test gets a new thread. A run that goes on from the
+    ''' previous one keeps the saves.
     ''' </summary>
-    Public Sub Aja(testi As Action)
+    Public Sub Aja(testi As Action, Optional jatkaa As Boolean = False)
         Dim virhe As Exception = Nothing
         Dim saie As New Thread(
             Sub()
@@ -37,7 +38,7 @@ Public Module Apu
                 _kasitellyt.Clear()
                 _dialoginVirhe = Nothing
                 ' Only the tests' own home folder (testit.runsettings) is emptied.
-                If PeliTallennus.Kansio.StartsWith(IO.Path.GetTempPath()) AndAlso IO.Directory.Exists(PeliTallennus.Kansio) Then
+                If Not jatkaa AndAlso PeliTallennus.Kansio.StartsWith(IO.Path.GetTempPath()) AndAlso IO.Directory.Exists(PeliTallennus.Kansio) Then
                     IO.Directory.Delete(PeliTallennus.Kansio, True)
                 End If
                 PerustamisLuonnos.Tyhjenna()

@@ -57,6 +57,30 @@ Public Module Polut
         If seuraavaan AndAlso kuukausi.Visible AndAlso Peli(kuukausi).AktiivinenKuukausi < 12 Then Klikkaa(kuukausi, "Seuraava kuukausi")
     End Sub
 
+    ''' <summary>A restaurant with capital enough to play a year without a crisis.</summary>
+    Public Function VakavaraisenVuosi() As KuukausiForm
+        Dim kuukausi = Kuukausinakyma(vaihe2:=Sub(p) Kentta(Of NumericUpDown)(p, "nudOmaPaaoma").Value = 500000)
+        For k = 1 To 12
+            AjaKuukausi(kuukausi)
+        Next
+        Viestit.Clear()
+        Dialogit.Clear()
+        Return kuukausi
+    End Function
+
+    ''' <summary>A restaurant whose cash runs out in its first month.</summary>
+    Public Function Konkurssi() As LoppuAnalyysiForm
+        Dim kuukausi = Kuukausinakyma(vaihe2:=Sub(p)
+                                                  Kentta(Of NumericUpDown)(p, "nudOmaPaaoma").Value = 0
+                                                  Kentta(Of NumericUpDown)(p, "nudLaina").Value = 1000
+                                                  Kentta(Of NumericUpDown)(p, "nudVuokra").Value = 30000
+                                              End Sub)
+        Klikkaa(kuukausi, "▶  Aja kuukausi")
+        Assert.StartsWith("KONKURSSI — Kassa on tyhjentynyt.", Viestit.Last())
+        Assert.False(kuukausi.Visible)
+        Return Nakyva(Of LoppuAnalyysiForm)()
+    End Function
+
     ''' <summary>The game state that the screen holds.</summary>
     Public Function Peli(lomake As Form) As PeliTila
         Return Kentta(Of PeliTila)(lomake, "_peli")

@@ -3,30 +3,6 @@ Public Class VuosiJaLoppuTestit
 
     Private Shared ReadOnly Kansio As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "rs-tulosteet")).FullName
 
-    ''' <summary>A restaurant with capital enough to play a year without a crisis.</summary>
-    Private Shared Function VakavaraisenVuosi() As KuukausiForm
-        Dim kuukausi = Kuukausinakyma(vaihe2:=Sub(p) Kentta(Of NumericUpDown)(p, "nudOmaPaaoma").Value = 500000)
-        For k = 1 To 12
-            AjaKuukausi(kuukausi)
-        Next
-        Viestit.Clear()
-        Dialogit.Clear()
-        Return kuukausi
-    End Function
-
-    ''' <summary>A restaurant whose cash runs out in its first month.</summary>
-    Private Shared Function Konkurssi() As LoppuAnalyysiForm
-        Dim kuukausi = Kuukausinakyma(vaihe2:=Sub(p)
-                                                  Kentta(Of NumericUpDown)(p, "nudOmaPaaoma").Value = 0
-                                                  Kentta(Of NumericUpDown)(p, "nudLaina").Value = 1000
-                                                  Kentta(Of NumericUpDown)(p, "nudVuokra").Value = 30000
-                                              End Sub)
-        Klikkaa(kuukausi, "▶  Aja kuukausi")
-        Assert.StartsWith("KONKURSSI — Kassa on tyhjentynyt.", Viestit.Last())
-        Assert.False(kuukausi.Visible)
-        Return Nakyva(Of LoppuAnalyysiForm)()
-    End Function
-
     ''' <summary>The pages saved from a print job are A4 at 200 dpi, with something on them.</summary>
     Private Shared Sub OnA4Sivut(pohja As String, sivuja As Integer)
         For sivu = 1 To sivuja
