@@ -78,6 +78,9 @@ Public Module Polut
         Klikkaa(kuukausi, "▶  Aja kuukausi")
         Assert.StartsWith("KONKURSSI — Kassa on tyhjentynyt.", Viestit.Last())
         Assert.False(kuukausi.Visible)
+        ' A random event of the month may have come before.
+        Viestit.Clear()
+        Dialogit.Clear()
         Return Nakyva(Of LoppuAnalyysiForm)()
     End Function
 
