@@ -222,6 +222,15 @@ Public Module Apu
         Return False
     End Function
 
+    ''' <summary>A new empty file in a folder of the tests' own under the temp folder.</summary>
+    Public Function TestiTiedosto(nimi As String) As String
+        Dim kansio = IO.Path.Combine(IO.Path.GetTempPath(), "ravintolasimulaatio-tiedostot")
+        For Each vanha In If(IO.Directory.Exists(kansio), IO.Directory.GetFiles(kansio, IO.Path.GetFileNameWithoutExtension(nimi) & "*"), {})
+            IO.File.Delete(vanha)
+        Next
+        Return IO.Path.Combine(IO.Directory.CreateDirectory(kansio).FullName, nimi)
+    End Function
+
     ''' <summary>A private field of the program's object, for the test to read.</summary>
     Public Function Kentta(Of T)(olio As Object, nimi As String, Optional tyyppi As Type = Nothing) As T
         Return DirectCast(If(tyyppi, olio.GetType()).GetField(nimi, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(olio), T)

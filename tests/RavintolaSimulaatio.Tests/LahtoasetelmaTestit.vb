@@ -1,12 +1,9 @@
 ''' <summary>Job 6: starting setups (.rsla).</summary>
 Public Class LahtoasetelmaTestit
 
-    Private Shared ReadOnly Kansio As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "rs-lahtoasetelmat")).FullName
-
     <Fact>
     Public Sub TallennettuAsetelmaAvataanJatkaValikostaUudenPelinPohjaksi()
-        Dim polku = IO.Path.Combine(Kansio, "Kurssi.rsla")
-        If IO.File.Exists(polku) Then IO.File.Delete(polku)
+        Dim polku = TestiTiedosto("Kurssi.rsla")
         Aja(Sub()
                 Kuukausinakyma(
                     vaihe1:=Sub(s) Etsi(Of RadioButton)(s, "Toimistokeskittymä").Checked = True,
@@ -49,8 +46,7 @@ Public Class LahtoasetelmaTestit
 
     <Fact>
     Public Sub OhjelmanUlkopuolellaMuokattuAsetelmaHylataan()
-        Dim polku = IO.Path.Combine(Kansio, "Muokattu.rsla")
-        If IO.File.Exists(polku) Then IO.File.Delete(polku)
+        Dim polku = TestiTiedosto("Muokattu.rsla")
         Aja(Sub()
                 Klikkaa(Polut.Tervetulo(), "Aloita simulaatio")
                 Dim sijainti = Nakyva(Of SijaintiForm)()

@@ -1,8 +1,6 @@
 ''' <summary>The save file's rules: the game state survives, and edits are noticed.</summary>
 Public Class TallennusSaannot
 
-    Private Shared ReadOnly Kansio As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "rs-saannot")).FullName
-
     <Fact>
     Public Sub PelitilaSailyyTallennuksessaJaMuokkausHuomataan()
         Dim peli = SuunniteltuPeli()
@@ -10,7 +8,7 @@ Public Class TallennusSaannot
         peli.VuorolistaKaytossa = True
         peli.Investoinnit = {LuoInvestointi(INV_ANNISKELU, 2)}
         peli.KuukausiHistoria(0) = AjaKuukausiKierros(peli, 1, 1, 1.0, 0, 0, "ei_tapahtumaa", "ei_vastausta", -1, False)
-        Dim polku = IO.Path.Combine(Kansio, "saanto.rsim")
+        Dim polku = TestiTiedosto("saanto.rsim")
         PeliTallennus.Kirjoita(polku, New PeliTallennusTiedosto With {.Peli = peli, .MarkkinointiPutki = {100, 200}})
         Dim muokattu As Boolean
         Dim luettu = PeliTallennus.Lue(polku, muokattu)
@@ -34,7 +32,7 @@ Public Class TallennusSaannot
 
     <Fact>
     Public Sub VajaaTallennusTaydennetaanLuettaessa()
-        Dim polku = IO.Path.Combine(Kansio, "vajaa.rsim")
+        Dim polku = TestiTiedosto("vajaa.rsim")
         Dim peli = SuunniteltuPeli()
         peli.KuukausiHistoria = New KuukausiTila(11) {}
         peli.AktiivinenKuukausi = 14

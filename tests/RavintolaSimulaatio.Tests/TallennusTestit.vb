@@ -1,16 +1,13 @@
 ''' <summary>Job 15: saved games (.rsim) and the autosave.</summary>
 Public Class TallennusTestit
 
-    Private Shared ReadOnly Kansio As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "rs-pelit")).FullName
-
     Private Shared Function Autotallennus() As PeliTallennusTiedosto
         Return PeliTallennus.Lue(PeliTallennus.AutomaattiTiedosto, False)
     End Function
 
     <Fact>
     Public Sub TallennettuPeliJatkuuSeuraavastaKuukaudestaMarkkinointeineen()
-        Dim polku = IO.Path.Combine(Kansio, "Kuukausi.rsim")
-        If IO.File.Exists(polku) Then IO.File.Delete(polku)
+        Dim polku = TestiTiedosto("Kuukausi.rsim")
         Aja(Sub()
                 Dim kuukausi = Kuukausinakyma()
                 Kentta(Of NumericUpDown)(kuukausi, "nudMarkkinointiKulu").Value = 700
@@ -68,7 +65,7 @@ Public Class TallennusTestit
 
     <Fact>
     Public Sub MuokattuTallennusAvautuuVastaVaroituksenJalkeen()
-        Dim polku = IO.Path.Combine(Kansio, "Muokattu.rsim")
+        Dim polku = TestiTiedosto("Muokattu.rsim")
         Aja(Sub()
                 Konkurssi()
                 IO.File.WriteAllText(polku, IO.File.ReadAllText(PeliTallennus.AutomaattiTiedosto).Replace("<Nimi>Ravintolani</Nimi>", "<Nimi>Muokattu</Nimi>"))

@@ -1,8 +1,6 @@
 ''' <summary>Jobs 11–14: the year summary, scorecards, the end of the game and the result report.</summary>
 Public Class VuosiJaLoppuTestit
 
-    Private Shared ReadOnly Kansio As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "rs-tulosteet")).FullName
-
     ''' <summary>The pages saved from a print job are A4 at 200 dpi, with something on them.</summary>
     Private Shared Sub OnA4Sivut(pohja As String, sivuja As Integer)
         For sivu = 1 To sivuja
@@ -37,10 +35,7 @@ Public Class VuosiJaLoppuTestit
 
     <Fact>
     Public Sub TuloskortitNaytetaanTallennetaanJaEsikatsellaan()
-        Dim pohja = IO.Path.Combine(Kansio, "Tuloskortit")
-        For Each vanha In IO.Directory.GetFiles(Kansio, "Tuloskortit*")
-            IO.File.Delete(vanha)
-        Next
+        Dim pohja = IO.Path.ChangeExtension(TestiTiedosto("Tuloskortit.png"), Nothing)
         Aja(Sub()
                 Klikkaa(VakavaraisenVuosi(), "Vuosiyhteenveto →")
                 Dim sivut As Integer = 0
@@ -96,10 +91,7 @@ Public Class VuosiJaLoppuTestit
 
     <Fact>
     Public Sub TulosraporttiTallennetaanA4SivuinaJaEsikatsellaan()
-        Dim pohja = IO.Path.Combine(Kansio, "Raportti")
-        For Each vanha In IO.Directory.GetFiles(Kansio, "Raportti*")
-            IO.File.Delete(vanha)
-        Next
+        Dim pohja = IO.Path.ChangeExtension(TestiTiedosto("Raportti.png"), Nothing)
         Aja(Sub()
                 Dim loppu = Konkurssi()
                 Dim sivut As Integer = 0
