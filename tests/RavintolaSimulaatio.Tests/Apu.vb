@@ -15,8 +15,8 @@ Public Module Apu
 
     ''' <summary>
     ''' Answers in order. A message box takes a DialogResult from the head (else its first button),
-    ''' TapahtumaDialog an Integer (else option 0), a file dialog a String path (Nothing cancels),
-    ''' and any other modal form an Action(Of Form) (else it is closed).
+    ''' TapahtumaDialog an Integer or an action (else option 0), a file dialog a String path
+    ''' (Nothing cancels), and any other modal form an Action(Of Form) (else it is closed).
     ''' </summary>
     Public ReadOnly Vastaukset As New Queue(Of Object)
     ''' <summary>The texts of the message boxes shown since the test began.</summary>
@@ -123,7 +123,7 @@ Public Module Apu
                     Kentta(Of Button)(dlg, "openSaveButton", GetType(FileDialog)).PerformClick()
                 End If
             Case Else
-                If TypeOf f Is TapahtumaDialog Then
+                If TypeOf f Is TapahtumaDialog AndAlso Not (Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is Action(Of Form)) Then
                     Dialogit.Add(f.GetType())
                     Dim n As Integer = 0
                     If Vastaukset.Count > 0 AndAlso TypeOf Vastaukset.Peek() Is Integer Then n = CInt(Vastaukset.Dequeue())

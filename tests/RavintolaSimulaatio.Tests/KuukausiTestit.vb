@@ -116,4 +116,58 @@ Public Class KuukausiTestit
             End Sub)
     End Sub
 
+    ''' <summary>A die that gives the given draws in turn, for the month screen's events.</summary>
+    Private Class Noppa
+        Inherits Random
+        Private ReadOnly _luvut As Queue(Of Double)
+        Public Sub New(ParamArray luvut As Double())
+            _luvut = New Queue(Of Double)(luvut)
+        End Sub
+        Public Overrides Function NextDouble() As Double
+            Return If(_luvut.Count > 0, _luvut.Dequeue(), 0.99)
+        End Function
+        Public Overrides Function [Next](maksimi As Integer) As Integer
+            Return 0
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub SatunnainenTapahtumaJaPelaajanValintaKirjataanKuukauteen()
+        Aja(Sub()
+                Dim kuukausi = Kuukausinakyma()
+                ' An event is drawn, it is negative, and the first negative one: equipment failure.
+                kuukausi.GetType().GetField("_satunnaisGeneroija", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(kuukausi, New Noppa(0.0, 0.99))
+                Dim otsikko As String = Nothing
+                Dialogissa(Sub(f)
+                               otsikko = Kaikki(Of Label)(f).First().Text
+                               Klikkaa(f, "Korjaa heti")
+                           End Sub)
+                Klikkaa(kuukausi, "▶  Aja kuukausi")
+                Assert.Equal("Keittiölaite hajosi!", otsikko)
+                Dim tila = Peli(kuukausi).KuukausiHistoria(0)
+                ' A quick repair costs 2 500 € of this month's result and cash.
+                Assert.Equal(tila.MyyntiKateEur - tila.KiinteätKulutEur - 2500, tila.KuukausiTulosEur, 6)
+                Assert.Equal(tila.KassaAlussa + tila.KuukausiTulosEur - tila.InvestoinnitEur, tila.KassaLopussa, 6)
+                Assert.Equal(tila.KassaLopussa, Peli(kuukausi).KassaYhteensa)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub KassakriisissaPankkiMyontaaLainan()
+        Aja(Sub()
+                Dim kuukausi = Kuukausinakyma(vaihe2:=Sub(p)
+                                                          Kentta(Of NumericUpDown)(p, "nudOmaPaaoma").Value = 0
+                                                          Kentta(Of NumericUpDown)(p, "nudLaina").Value = 40000
+                                                      End Sub)
+                Klikkaa(kuukausi, "▶  Aja kuukausi")
+                Assert.Contains(Viestit, Function(v) v.StartsWith("KRIISI! Kassa on"))
+                Dim tila = Peli(kuukausi).KuukausiHistoria(0)
+                Assert.Equal(1, Peli(kuukausi).LisalainojaMyonnetty)
+                Assert.Equal(55000.0, Peli(kuukausi).Perustiedot.LainanMaara)
+                Assert.Equal(tila.KassaAlussa + tila.KuukausiTulosEur - tila.InvestoinnitEur + 15000, tila.KassaLopussa, 6)
+                Assert.Equal(tila.KassaLopussa, Peli(kuukausi).KassaYhteensa)
+                Assert.StartsWith("Lisärahoitus haettu", Kentta(Of Label)(kuukausi, "lblViestiOtsikko").Text)
+            End Sub)
+    End Sub
+
 End Class
