@@ -4,7 +4,7 @@ Imports System.Threading
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Runs every form test on one UI thread, as the program does, and answers the modal windows that
+''' Runs each form test on a UI thread, as the program runs, and answers the modal windows that
 ''' would wait for a person: message boxes, TapahtumaDialog, the file dialogs and the program's own
 ''' dialogs.
 ''' </summary>
@@ -73,12 +73,6 @@ Public Module Apu
         If virhe IsNot Nothing Then Throw New Exception(virhe.ToString(), virhe)
     End Sub
 
-    Private Function Seuraava(Of T)(ByRef vastaus As T) As Boolean
-        If Vastaukset.Count = 0 OrElse Not (TypeOf Vastaukset.Peek() Is T OrElse Vastaukset.Peek() Is Nothing) Then Return False
-        vastaus = DirectCast(Vastaukset.Dequeue(), T)
-        Return True
-    End Function
-
     Private Sub Vastaa(sender As Object, e As EventArgs)
         Dim f = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
         If f Is Nothing OrElse _kasitellyt.Contains(f) Then Return
@@ -115,7 +109,7 @@ Public Module Apu
                     Return
                 End If
                 Dim polku As String = Nothing
-                Seuraava(polku)
+                If Vastaukset.Count > 0 AndAlso (Vastaukset.Peek() Is Nothing OrElse TypeOf Vastaukset.Peek() Is String) Then polku = CStr(Vastaukset.Dequeue())
                 If polku Is Nothing Then
                     Kentta(Of Button)(dlg, "cancelButton", GetType(FileDialog)).PerformClick()
                 Else
@@ -222,7 +216,7 @@ Public Module Apu
         Return False
     End Function
 
-    ''' <summary>A new empty file in a folder of the tests' own under the temp folder.</summary>
+    ''' <summary>A path for a file the test writes, in a folder of the tests' own, with no earlier file there.</summary>
     Public Function TestiTiedosto(nimi As String) As String
         Dim kansio = IO.Path.Combine(IO.Path.GetTempPath(), "ravintolasimulaatio-tiedostot")
         For Each vanha In If(IO.Directory.Exists(kansio), IO.Directory.GetFiles(kansio, IO.Path.GetFileNameWithoutExtension(nimi) & "*"), {})
