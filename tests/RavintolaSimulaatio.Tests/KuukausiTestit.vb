@@ -134,7 +134,8 @@ Public Class KuukausiTestit
     <Fact>
     Public Sub SatunnainenTapahtumaJaPelaajanValintaKirjataanKuukauteen()
         Aja(Sub()
-                Dim kuukausi = Kuukausinakyma()
+                ' Capital enough that no cash crisis follows the event.
+                Dim kuukausi = Kuukausinakyma(vaihe2:=Sub(p) Kentta(Of NumericUpDown)(p, "nudOmaPaaoma").Value = 200000)
                 ' An event is drawn, it is negative, and the first negative one: equipment failure.
                 kuukausi.GetType().GetField("_satunnaisGeneroija", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(kuukausi, New Noppa(0.0, 0.99))
                 Dim otsikko As String = Nothing
