@@ -1134,6 +1134,10 @@ Partial Public Class KuukausiForm
         KasitteleHalytysTaso(tila)
         If _peliPaattynyt Then Return
         _peli.KuukausiHistoria(indeksi) = tila
+        ' A crisis loan taken in the dialogs changes the cash, so the month is drawn again.
+        NaytaTulos(tila)
+        PaivitaYlapalkki()
+        PaivitaKassaHistoria()
 
         ' These notes are added to the title that KasitteleHalytysTaso just set, so they have to
         ' come after it.

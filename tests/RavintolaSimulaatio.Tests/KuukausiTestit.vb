@@ -168,6 +168,9 @@ Public Class KuukausiTestit
                 Assert.Equal(tila.KassaAlussa + tila.KuukausiTulosEur - tila.InvestoinnitEur + 15000, tila.KassaLopussa, 6)
                 Assert.Equal(tila.KassaLopussa, Peli(kuukausi).KassaYhteensa)
                 Assert.StartsWith("Lisärahoitus haettu", Kentta(Of Label)(kuukausi, "lblViestiOtsikko").Text)
+                ' The top bar and the cash card show the cash after the loan.
+                Assert.Equal($"Kassa: {tila.KassaLopussa:N0} €", Kentta(Of Label)(kuukausi, "lblKassaTilanne").Text)
+                Assert.Equal(tila.KassaLopussa.ToString("N0") & " €", Kentta(Of Label)(kuukausi, "lblKassaArvo").Text)
             End Sub)
     End Sub
 
