@@ -349,7 +349,7 @@ Public Class AikajanaDialogi
     Dim viimVuosiTulos As Double =
       ennuste.Skip(Math.Max(0, ennuste.Count - VUOSI_KK)).Sum(Function(x) x.TulosEur)
     If viimVuosiTulos < 0 Then
-      t.Append($"• Viimeisten {VUOSI_KK} ennustekuukauden tulos on yhteensä " &
+      t.Append($"• Viimeisten {Math.Min(VUOSI_KK, ennuste.Count)} ennustekuukauden tulos on yhteensä " &
                $"{AikajanaKontrolli.Eur(viimVuosiTulos)}. Kassa pienenee " &
                "jatkuvasti, joten kyse ei ole hiljaisesta kaudesta vaan " &
                "kannattavuudesta: puskuri vain siirtää ongelmaa. Tarkista kulut, " &
