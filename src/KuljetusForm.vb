@@ -454,7 +454,7 @@ Public Class KuljetusForm
         Dim r = LaskeKuljetus(p, 9, ka, kys, kap, 1.0, 1.0, False, False)
         lblKkTilaukset.Text = r.Tilaukset.ToString("N0")
         AsetaEuro(lblKkTulos, r.TulosEur)
-        lblKkSiirtyy.Text = r.SaliMenetys.ToString("N0")
+        lblKkSiirtyy.Text = r.SiirtyneetSalista.ToString("N0")
         ' The minus sign starts at 0.5, so a loss that rounds to zero shows "0 €" rather than "−0
         ' €".
         lblKkMenetys.Text = If(r.SaliMenetysKateEur >= 0.5, "−", "") & r.SaliMenetysKateEur.ToString("N0") & " €"

@@ -105,12 +105,23 @@ Public Class PerustaminenTestit
     Public Sub KuljetusmalliVertaillaanJaSimulaatioAlkaaVaiheidenTiedoilla()
         Aja(Sub()
                 Dim kuukausi = Kuukausinakyma(
+                    vaihe1:=Sub(s)
+                                ' Demand above the seats' capacity.
+                                Kentta(Of TrackBar)(s, "trkOlesk").Value = 100
+                                For Each nimi In {"chkTeatteri", "chkKeikkapaikka", "chkYliopisto", "chkUrheiluareena", "chkTyonantaja", "chkTuristi"}
+                                    Kentta(Of CheckBox)(s, nimi).Checked = True
+                                Next
+                            End Sub,
                     vaihe2:=Sub(p) Kentta(Of TextBox)(p, "txtNimi").Text = "Kotikeittiö",
                     vaihe4:=Sub(k)
                                 Assert.Equal("—", Kentta(Of Label)(k, "lblKkTilaukset").Text)
                                 Etsi(Of RadioButton)(k, "Kuljetusalusta kuljettaa").Checked = True
                                 Assert.EndsWith(" €", Kentta(Of Label())(k, "_tauluKuljetus")(7).Text)
                                 Assert.True(CInt(Kentta(Of Label)(k, "lblKkTilaukset").Text) > 0)
+                                ' Deliveries on quiet days only: the full dining room fills the seats of those who move.
+                                Kentta(Of ComboBox)(k, "cmbPaivat").SelectedIndex = 1
+                                Assert.Equal("0 €", Kentta(Of Label)(k, "lblKkMenetys").Text)
+                                Assert.True(CInt(Kentta(Of Label)(k, "lblKkSiirtyy").Text) > 0)
                             End Sub)
                 Dim peli = Polut.Peli(kuukausi)
                 Assert.Equal("Kotikeittiö", peli.Perustiedot.Nimi)
