@@ -599,10 +599,12 @@ Public Class LoppuAnalyysiForm
         Next
 
         ' OrderByDescending is stable, so ties go to whichever key the dictionary enumerates
-        ' first. With no counted months, every count is 0.
-        Dim yleisinHyg = hygieniaLaskuri.OrderByDescending(Function(kvp) kvp.Value).First().Key
+        ' first. With no counted months, no level is picked and the key is empty.
+        Dim yleisinHyg = If(hygieniaLaskuri.Values.Sum() = 0, "",
+                            hygieniaLaskuri.OrderByDescending(Function(kvp) kvp.Value).First().Key)
         Dim hygStr As String
         Select Case yleisinHyg
+            Case "" : hygStr = "—"
             Case "priima" : hygStr = "★★★★ Priima"
             Case "kunnossa" : hygStr = "★★★ Kunnossa"
             Case "puutteita" : hygStr = "★★ Puutteita"
@@ -633,10 +635,10 @@ Public Class LoppuAnalyysiForm
                         If(lvpros >= 10, Color.FromArgb(20, 100, 50),
                            If(lvpros >= 0, Color.FromArgb(130, 80, 0), Color.FromArgb(160, 30, 30))))
         ' VajaaVuosi adds "(n kk)" when the best year was only partly played.
-        AsetaLopputulos("paras_v", $"Vuosi {parasV}{VajaaVuosi(vajaillaVuosinKuukaudet(parasV - 1))}: {EtumerkkiK(parasVuosi)} k€",
-                        If(parasVuosi >= 0, Color.FromArgb(20, 100, 50), Color.FromArgb(160, 30, 30)))
-        AsetaLopputulos("heikoin_v", $"Vuosi {heikoinV}{VajaaVuosi(vajaillaVuosinKuukaudet(heikoinV - 1))}: {EtumerkkiK(heikoinVuosi)} k€",
-                        If(heikoinVuosi >= 0, Color.FromArgb(130, 100, 0), Color.FromArgb(160, 30, 30)))
+        AsetaLopputulos("paras_v", If(parasVuosi = Double.MinValue, "—", $"Vuosi {parasV}{VajaaVuosi(vajaillaVuosinKuukaudet(parasV - 1))}: {EtumerkkiK(parasVuosi)} k€"),
+                        If(parasVuosi = Double.MinValue, Color.DimGray, If(parasVuosi >= 0, Color.FromArgb(20, 100, 50), Color.FromArgb(160, 30, 30))))
+        AsetaLopputulos("heikoin_v", If(heikoinVuosi = Double.MaxValue, "—", $"Vuosi {heikoinV}{VajaaVuosi(vajaillaVuosinKuukaudet(heikoinV - 1))}: {EtumerkkiK(heikoinVuosi)} k€"),
+                        If(heikoinVuosi = Double.MaxValue, Color.DimGray, If(heikoinVuosi >= 0, Color.FromArgb(130, 100, 0), Color.FromArgb(160, 30, 30))))
 
         ' Colour bands: 55 or more of 60 months is green, 40 or more is amber, anything lower is
         ' red.
@@ -1407,6 +1409,10 @@ Public Class LoppuAnalyysiForm
             If tila.LiikevaihtoBrutto <> 0 OrElse
                Not String.IsNullOrEmpty(tila.HygieniaTulos) Then
                 If tila.Toimintakielto OrElse tila.HalytysTaso >= 2 Then
+                    If hetkiä >= 6 Then
+                        sb.AppendLine("... ja muita kriittisiä hetkiä.")
+                        Exit For
+                    End If
                     Dim vuosi As Integer = CInt(Math.Floor(Array.IndexOf(_peli.KuukausiHistoria, tila) / 12)) + 1
                     Dim kk As Integer = Array.IndexOf(_peli.KuukausiHistoria, tila) Mod 12 + 1
                     sb.AppendLine($"V{vuosi}/{kk}: " &
@@ -1414,10 +1420,6 @@ Public Class LoppuAnalyysiForm
                         If(tila.Toimintakielto, "Toimintakielto — suljettu heikon hygienian takia",
                         "Kriisi — kassa alle kuukauden kulut")))
                     hetkiä += 1
-                    If hetkiä >= 6 Then
-                        sb.AppendLine("... ja muita kriittisiä hetkiä.")
-                        Exit For
-                    End If
                 End If
             End If
         Next
