@@ -493,9 +493,8 @@ Friend Class RaporttiPiirtaja
                 kuljetusNetto += yh("KuljetusNetto")
             End If
         Next
-        ' Counts only months at alarm level exactly 2, while the cash chart marks level 2 and
-        ' above.
-        Dim kriisit As Integer = historia.Count(Function(k) k.Vuosi > 0 AndAlso k.HalytysTaso = 2)
+        ' Counts months at alarm level 2 and above, the same months the cash chart marks.
+        Dim kriisit As Integer = historia.Count(Function(k) k.Vuosi > 0 AndAlso k.HalytysTaso >= 2)
         If p.ToimintakieltojaYhteensa > 0 Then
             sb.AppendLine(String.Format("⚠ Viranomaisen toimintakielto {0} kertaa, suljettuna {1:N0} kk.", p.ToimintakieltojaYhteensa, suljettuKk))
         Else

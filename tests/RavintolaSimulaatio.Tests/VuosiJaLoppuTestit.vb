@@ -1,3 +1,5 @@
+Imports System.Reflection
+
 ''' <summary>Jobs 11–14: the year summary, scorecards, the end of the game and the result report.</summary>
 Public Class VuosiJaLoppuTestit
 
@@ -109,6 +111,12 @@ Public Class VuosiJaLoppuTestit
                 OnA4Sivut(pohja, 2)
                 Assert.Equal(2, sivut)
                 Assert.Equal("Testi Opiskelija", RaporttiTulostus.ViimeTekija)
+                ' The month that ended with negative cash counts among the cash-crisis months of the notes.
+                Using kuva As New Bitmap(10, 10), g = Graphics.FromImage(kuva),
+                      piirtaja As New RaporttiPiirtaja(g, Kentta(Of RaporttiSisalto)(loppu, "_raportti"))
+                    Dim huomiot = GetType(RaporttiPiirtaja).GetMethod("Huomiot", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(piirtaja, Nothing)
+                    Assert.Contains("⚠ Kassakriisikuukausia 1.", CStr(huomiot))
+                End Using
             End Sub)
     End Sub
 
