@@ -52,6 +52,7 @@ Public Class TervetuloForm
     Dim _lukuNykyiset(0 To 3) As Integer
     Dim _lukuTavoitteet(0 To 3) As Integer
     Dim _lukuLoppuTekstit(0 To 3) As String  ' Lopullinen teksti (esim. "~10 milj.")
+    Dim _jatkaValikko As ContextMenuStrip
 #End Region
 
     ' =====================================================================
@@ -478,6 +479,7 @@ Public Class TervetuloForm
     Private Sub NaytaValilehti(indeksi As Integer)
         _aktiivinenValilehti = indeksi
         ' Every switch rebuilds the tab from scratch, so the previous content is removed first.
+        VapautaSisalto(pnlSisalto.Controls)
         pnlSisalto.Controls.Clear()
 
         ' Päivitä välilehtinappien tyylit
@@ -499,6 +501,16 @@ Public Class TervetuloForm
             Case 3 : NaytaMiksiPelata()
             Case 4 : NaytaUudetOminaisuudet()
         End Select
+    End Sub
+
+    Private Sub VapautaSisalto(kontrollit As Control.ControlCollection)
+        For i As Integer = kontrollit.Count - 1 To 0 Step -1
+            Dim c As Control = kontrollit(i)
+            VapautaSisalto(c.Controls)
+            Dim fontti As Font = If(c.Font IsNot c.Parent.Font, c.Font, Nothing)
+            c.Dispose()
+            If fontti IsNot Nothing Then fontti.Dispose()
+        Next
     End Sub
 
     Private Sub NaytaYleiskatsaus()
@@ -539,7 +551,9 @@ Public Class TervetuloForm
                                           ' Width and height are one less than the panel because
                                           ' DrawRectangle covers width + 1 pixels. Otherwise the
                                           ' right and bottom edges fall outside the panel.
-                                          e2.Graphics.DrawRectangle(New Pen(Color.FromArgb(225, 225, 220)), 0, 0, 291, 105)
+                                          Using kyna As New Pen(Color.FromArgb(225, 225, 220))
+                                              e2.Graphics.DrawRectangle(kyna, 0, 0, 291, 105)
+                                          End Using
                                       End Sub
             ' Värillinen vasen marginaali
             Dim pnlVari As New Panel With {
@@ -592,7 +606,7 @@ Public Class TervetuloForm
             ("3", "Myyntirakenne", "Määrität tuoteryhmäjaon (ruoka, alkoholi, kahvi...) ja kateprosentit. Kausiprofiilikaavio päivittyy heti — näet jo ennen avausta millaiset kuukaudet odottavat.", "~8 min", Color.FromArgb(200, 140, 30)),
             ("4", "Kotiinkuljetus (valinnainen)", "Valitset toimitusmallin ja syötät sopimusehdot: komissio, pakkaus, oma kuljetus. Laskelma näyttää, paljonko tilauksesta jää verrattuna saliin ja syökö kuljetus salimyyntiä.", "~5 min", Color.FromArgb(150, 90, 20)),
             ("5", "Kuukausikierros ×60", "Teet päätökset joka kuukausi: hinnoittelu, henkilöstö, markkinointi, tapahtumat ja omavalvonta. Satunnaiset tapahtumat tuovat yllätyksiä — reagointisi ratkaisee enemmän kuin tapahtuma itse.", "~2 min/kk", Color.FromArgb(190, 70, 70)),
-            ("6", "Vuosiyhteenveto ×5", "Viiden vuoden jälkeen näet P&L-tuloslaskelman, kausianalyysin ja trendiviivan. Vertailu edelliseen vuoteen paljastaa onko kehitys oikeaan vai väärään suuntaan.", "~5 min", Color.FromArgb(120, 80, 180)),
+            ("6", "Vuosiyhteenveto ×5", "Viiden vuoden jälkeen näet P&&L-tuloslaskelman, kausianalyysin ja trendiviivan. Vertailu edelliseen vuoteen paljastaa onko kehitys oikeaan vai väärään suuntaan.", "~5 min", Color.FromArgb(120, 80, 180)),
             ("7", "Loppuanalyysi", "Pisteet 100:sta kuudelta osa-alueelta: selviytyminen, kannattavuus, maine, hygieniataso, oma pääoma ja anniskelun hyödyntäminen. 6-osainen päätösanalyysi kertoo mitä teit oikein, mitä olisi pitänyt tehdä toisin — ja miksi.", "~5 min", Color.FromArgb(40, 140, 160))
         }
 
@@ -603,7 +617,9 @@ Public Class TervetuloForm
             }
             AddHandler paneeli.Paint, Sub(s2, e2)
                                           ' Same one-pixel inset: 617 × 71 for a 618 × 72 card.
-                                          e2.Graphics.DrawRectangle(New Pen(Color.FromArgb(225, 225, 220)), 0, 0, 617, 71)
+                                          Using kyna As New Pen(Color.FromArgb(225, 225, 220))
+                                              e2.Graphics.DrawRectangle(kyna, 0, 0, 617, 71)
+                                          End Using
                                       End Sub
 
             ' Numeroruutu
@@ -695,7 +711,9 @@ Public Class TervetuloForm
                 .BackColor = Color.White
             }
             AddHandler paneeli.Paint, Sub(s2, e2)
-                                          e2.Graphics.DrawRectangle(New Pen(Color.FromArgb(225, 225, 220)), 0, 0, 617, 107)
+                                          Using kyna As New Pen(Color.FromArgb(225, 225, 220))
+                                              e2.Graphics.DrawRectangle(kyna, 0, 0, 617, 107)
+                                          End Using
                                       End Sub
 
             ' Vasen väripalkki
@@ -789,7 +807,9 @@ Public Class TervetuloForm
                 .BackColor = Color.White
             }
             AddHandler paneeli.Paint, Sub(s2, e2)
-                                          e2.Graphics.DrawRectangle(New Pen(Color.FromArgb(225, 225, 220)), 0, 0, 617, 63)
+                                          Using kyna As New Pen(Color.FromArgb(225, 225, 220))
+                                              e2.Graphics.DrawRectangle(kyna, 0, 0, 617, 63)
+                                          End Using
                                       End Sub
 
             ' Check-merkki
@@ -1167,7 +1187,13 @@ Public Class TervetuloForm
         If chkEhdot.Checked Then
             ' A new menu is built on each click, so the entries reflect the files as they are at
             ' that moment.
+            If _jatkaValikko IsNot Nothing Then
+                Dim vanhaFontti As Font = _jatkaValikko.Font
+                _jatkaValikko.Dispose()
+                vanhaFontti.Dispose()
+            End If
             Dim valikko As New ContextMenuStrip With {.Font = New Font("Segoe UI", 9.0F)}
+            _jatkaValikko = valikko
             Dim auto As String = PeliTallennus.AutomaattiKuvaus()
             ' Nothing from AutomaattiKuvaus means no latest-game entry. The previous game's file
             ' is checked on disk directly.
