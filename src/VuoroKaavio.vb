@@ -22,6 +22,7 @@ Public Class VuoroKaavio
     Public Sub Aseta(kuukaudet As List(Of CalcEngine.VuoroLaskelma), vuosi As Integer)
         _kk = kuukaudet
         _vuosi = vuosi
+        _vihjeKk = -1
         Invalidate()
     End Sub
 
