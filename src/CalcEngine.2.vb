@@ -151,8 +151,8 @@ Partial Public Module CalcEngine
         ' target 85 give 15 937.5 with social costs and 11 894 gross, before fixed wages are
         ' subtracted.
         Dim netto = Math.Max(liikevaihtoNetto * 0.3, LaskeHenkilostoMinimiTarve(perustiedot, kuukausi)) * (tavoite / 80.0)
-        Dim suositeltuTunnistoKk = netto / SIVUKULU_KERROIN
-        Return Math.Max(0.0, suositeltuTunnistoKk - perustiedot.PalkkaYhteensa)
+        Dim bruttoPalkatKk = netto / SIVUKULU_KERROIN
+        Return Math.Max(0.0, bruttoPalkatKk - perustiedot.PalkkaYhteensa)
     End Function
 
     Public Function LaskeAnniskeluMarkkinointiKulu(anniskeluOikeus As Boolean, markkinointiTaso As Integer) As Double

@@ -341,17 +341,17 @@ Partial Public Module CalcEngine
             End If
         Next
 
-        Dim ideaalieTunnit As Double
+        Dim ideaaliTunnit As Double
         ' A negative value asks for the recommendation: enough paid hours to lift each role to
         ' 1.0625 times its need. Callers pass -1 for this.
         If tuntityoTunnit < 0 Then
-            ideaalieTunnit = sujuvuusAlijaama / tehokkuus
+            ideaaliTunnit = sujuvuusAlijaama / tehokkuus
         Else
-            ideaalieTunnit = tuntityoTunnit
+            ideaaliTunnit = tuntityoTunnit
         End If
-        laskelma.TuntityoTunnit = ideaalieTunnit
+        laskelma.TuntityoTunnit = ideaaliTunnit
 
-        Dim tuntityötarjonta = ideaalieTunnit * tehokkuus
+        Dim tuntityötarjonta = ideaaliTunnit * tehokkuus
         For rooli = 0 To 3
             If rooli <> 3 Then
                 Dim kohdistus As Double

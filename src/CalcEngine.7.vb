@@ -19,7 +19,7 @@ Partial Public Module CalcEngine
         ' card is added.
         If peli.Tuloskortit IsNot Nothing Then tk.AddRange(peli.Tuloskortit)
 
-        Dim tareoma = ViimeisinPelattuKierros(peli.KuukausiHistoria)
+        Dim viimeisinKierros = ViimeisinPelattuKierros(peli.KuukausiHistoria)
 
         Dim uusiLisatty = False
         For v = 1 To 5
@@ -31,7 +31,7 @@ Partial Public Module CalcEngine
             If onJo Then Continue For
 
             ' Nykytilasta, jos viimeisin pelattu kuukausi on vuoden viimeinen
-            Dim t0 = LaskeTuloskortti(peli, v, tareoma = v * 12)
+            Dim t0 = LaskeTuloskortti(peli, v, viimeisinKierros = v * 12)
             t0.OhjelmaVersio = ohjelmaVersio
             ' Vanha tallennus = tulos on laskettu jälkikäteen
             If vanhaTallennus Then t0.JalkikateenLaskettu = True
@@ -57,7 +57,7 @@ Partial Public Module CalcEngine
         Dim h = If(peli.KuukausiHistoria, Array.Empty(Of KuukausiTila)())
 
         Dim aktiivisia = 0, aktiivisiaPelattu = 0     ' Pelattuja kuukausia
-        Dim myyntiLV As Double = 0, tuottovuokra As Double = 0, tulosLV As Double = 0
+        Dim myyntiLV As Double = 0, tulosSum As Double = 0, kateSum As Double = 0
         Dim havikkiSum As Double = 0, ostovelkaKiertoSum As Double = 0
         Dim maineSum As Double = 0, asiakasSum As Double = 0, hygieniaSum As Double = 0, viihtyvyysSum As Double = 0
 
@@ -73,8 +73,8 @@ Partial Public Module CalcEngine
             aktiivisia += 1
 
             myyntiLV += .LiikevaihtoBrutto
-            tuottovuokra += .KuukausiTulosEur
-            tulosLV += .MyyntiKateEur
+            tulosSum += .KuukausiTulosEur
+            kateSum += .MyyntiKateEur
             asiakasSum += .AsiakasMaaraKk
             maineSum += .MaineIndeksi
             hygieniaSum += .HygieniaIndeksi
@@ -92,24 +92,24 @@ Partial Public Module CalcEngine
         Next
 
         ' Keskiarvojen turvajaot (nolla-hylkäys)
-        Dim likoAktiiviset As Integer = Max(1, aktiivisia)
-        Dim likoPelatut As Integer = Max(1, aktiivisiaPelattu)
+        Dim jakajaAktiiviset As Integer = Max(1, aktiivisia)
+        Dim jakajaPelatut As Integer = Max(1, aktiivisiaPelattu)
 
         ' --- Talous ---
         k.RevenueYear = myyntiLV
-        k.TulosVuosi = tuottovuokra
+        k.TulosVuosi = tulosSum
         ' Percentages are 0 when revenue is zero or negative. For example, 130 000 € margin on 200
         ' 000 € revenue gives 65.0.
-        k.KatePros = If(myyntiLV > 0, tulosLV / myyntiLV * 100.0, 0.0)
-        k.LiikevoittoPros = If(myyntiLV > 0, tuottovuokra / myyntiLV * 100.0, 0.0)
+        k.KatePros = If(myyntiLV > 0, kateSum / myyntiLV * 100.0, 0.0)
+        k.LiikevoittoPros = If(myyntiLV > 0, tulosSum / myyntiLV * 100.0, 0.0)
 
         ' --- Asiakas / markkinointi ---
-        k.HavikkiKeski = (havikkiSum / likoPelatut) * 100.0
-        k.OstovelkaKierto = ostovelkaKiertoSum / likoPelatut
-        k.AsiakasMaaraKeski = asiakasSum / likoAktiiviset
-        k.MaineKeski = maineSum / likoAktiiviset
-        k.HygieniaKeski = hygieniaSum / likoAktiiviset
-        k.AverageWellbeing = viihtyvyysSum / likoAktiiviset
+        k.HavikkiKeski = (havikkiSum / jakajaPelatut) * 100.0
+        k.OstovelkaKierto = ostovelkaKiertoSum / jakajaPelatut
+        k.AsiakasMaaraKeski = asiakasSum / jakajaAktiiviset
+        k.MaineKeski = maineSum / jakajaAktiiviset
+        k.HygieniaKeski = hygieniaSum / jakajaAktiiviset
+        k.AverageWellbeing = viihtyvyysSum / jakajaAktiiviset
 
         ' Maineen muutos edellisen vuoden viimeiseen kuukauteen verrattuna
         If vuosi >= 2 Then
@@ -122,7 +122,7 @@ Partial Public Module CalcEngine
         ' --- Omat talous- ja kanta-asiakastiedot ---
         ' Nykytila: arvot peli-tilasta.
         ' Jälkikäteen: katsotaan vuoden viimeisestä kuukaudesta
-        Dim vuoviimeinen = vuosi * 12 - 1
+        Dim vuodenViimeinen = vuosi * 12 - 1
         ' Live values describe the present moment. They match the year only because the caller
         ' passes true just when that year has just ended.
         If nykytilasta Then
@@ -132,11 +132,11 @@ Partial Public Module CalcEngine
             k.AnniskeluMarkkinointi = peli.AnniskeluMarkkinointi
             k.KantaAsiakasKerroin = peli.KantaAsiakasKerroin
         Else
-            If vuoviimeinen < h.Length Then k.OmaPaaoma = h(vuoviimeinen).OmaPaaomaKk
+            If vuodenViimeinen < h.Length Then k.OmaPaaoma = h(vuodenViimeinen).OmaPaaomaKk
             ' Counts consecutive negative-equity months backwards from year end and stops at the
             ' first non-negative or unplayed month. The run can reach into earlier years. If year
             ' end lies beyond the history, counting starts from the last entry and equity stays 0.
-            For v = Min(vuoviimeinen, h.Length - 1) To 0 Step -1
+            For v = Min(vuodenViimeinen, h.Length - 1) To 0 Step -1
                 If h(v).Vuosi <= 0 OrElse h(v).OmaPaaomaKk >= 0 Then Exit For
                 k.OmaPaaomaNegKk += 1
             Next
@@ -145,9 +145,9 @@ Partial Public Module CalcEngine
                 ' A non-negative index selects the investment whose licence level is used. A
                 ' negative index means none was found up to the year's last round, so the licence
                 ' is off and the level is 0.
-                Dim kehtoviombia = InvestoinninIndeksi(peli, 5, vuosi * 12)
-                k.AnniskeluOikeus = kehtoviombia >= 0
-                k.AnniskeluMarkkinointi = If(kehtoviombia >= 0, peli.Investoinnit(kehtoviombia).AnniskeluTaso, 0)
+                Dim lupaIndeksi = InvestoinninIndeksi(peli, 5, vuosi * 12)
+                k.AnniskeluOikeus = lupaIndeksi >= 0
+                k.AnniskeluMarkkinointi = If(lupaIndeksi >= 0, peli.Investoinnit(lupaIndeksi).AnniskeluTaso, 0)
             Else
                 ' Vanha peli-tila ilman investointihistoriaa
                 k.AnniskeluOikeus = peli.AnniskeluOikeus
@@ -155,11 +155,11 @@ Partial Public Module CalcEngine
             End If
             ' The loyal-customer multiplier is replayed from 1.0 through every played month up to
             ' year end, so earlier years affect this card too.
-            Dim kerroinset = 1.0
-            For v = 0 To Min(vuoviimeinen, h.Length - 1)
-                If h(v).Vuosi > 0 Then kerroinset = PaivitaKantaAsiakasKerroin(kerroinset, h(v).Palvelutaso, h(v).MaineIndeksi)
+            Dim kerroin = 1.0
+            For v = 0 To Min(vuodenViimeinen, h.Length - 1)
+                If h(v).Vuosi > 0 Then kerroin = PaivitaKantaAsiakasKerroin(kerroin, h(v).Palvelutaso, h(v).MaineIndeksi)
             Next
-            k.KantaAsiakasKerroin = kerroinset
+            k.KantaAsiakasKerroin = kerroin
         End If
 
         ' --- Analyytikon arvio: liikennevalot ---
