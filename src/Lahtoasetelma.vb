@@ -306,13 +306,13 @@ Public Module Lahtoasetelma
         ' is not accepted because content must come before it.
         Dim tarkisteKohdassa = xmlTeksti.LastIndexOf(TARKISTE_ALKU, StringComparison.Ordinal)
         If tarkisteKohdassa > 0 Then
-            Dim suljuKohdassa = xmlTeksti.IndexOf("-->", tarkisteKohdassa, StringComparison.Ordinal)
-            If suljuKohdassa > tarkisteKohdassa Then
+            Dim loppuKohdassa = xmlTeksti.IndexOf("-->", tarkisteKohdassa, StringComparison.Ordinal)
+            If loppuKohdassa > tarkisteKohdassa Then
                 ' Only the CR and LF characters added by Kirjoita are removed, so the hashed
                 ' text equals what was hashed on save.
                 Dim sisalto = xmlTeksti.Substring(0, tarkisteKohdassa).TrimEnd(New Char() {ControlChars.Cr, ControlChars.Lf})
                 Dim tarkiste = xmlTeksti.Substring(tarkisteKohdassa + TARKISTE_ALKU.Length,
-                        suljuKohdassa - tarkisteKohdassa - TARKISTE_ALKU.Length).Trim()
+                        loppuKohdassa - tarkisteKohdassa - TARKISTE_ALKU.Length).Trim()
                 ' The comparison ignores case, so uppercase hex also matches.
                 muokattu = Not String.Equals(tarkiste, Tiiviste(sisalto, SUOLA),
                                               StringComparison.OrdinalIgnoreCase)

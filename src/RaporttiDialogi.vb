@@ -115,26 +115,26 @@ Public Class RaporttiDialogi
             Dim maara = _kortit.Kortit.Length
             ' An empty string means the cards can be made. Any other text is shown as the reason
             ' instead, and all three card buttons are disabled.
-            Dim kasky = TuloskorttiTulostus.EiKorttejaSyy(_kortit)
+            Dim syy = TuloskorttiTulostus.EiKorttejaSyy(_kortit)
             Dim lblKtOhje As New Label() With {
                 .Location = New Point(16, 328), .Size = New Size(468, 54),
                 .Font = New Font("Segoe UI", 8),
-                .ForeColor = If(kasky = "", Color.FromArgb(40, 45, 55), Color.FromArgb(160, 90, 0)),
-                .Text = If(kasky = "", $"Balanced Scorecard -yhteenveto ja {maara} vuosikorttia ({maara + 1} sivua). " & TuloskorttiTulostus.TilaMerkinta(_kortit, 0).Item1, kasky)}
+                .ForeColor = If(syy = "", Color.FromArgb(40, 45, 55), Color.FromArgb(160, 90, 0)),
+                .Text = If(syy = "", $"Balanced Scorecard -yhteenveto ja {maara} vuosikorttia ({maara + 1} sivua). " & TuloskorttiTulostus.TilaMerkinta(_kortit, 0).Item1, syy)}
             Dim btnKt As New Button() With {
                 .Text = If(pdfOk, "Tuloskortit PDF…", "Tuloskortit kuvina…"),
                 .Location = New Point(16, 390), .Size = New Size(150, 38),
-                .BackColor = If(kasky = "", Color.FromArgb(25, 35, 55), Color.FromArgb(225, 228, 232)),
-                .ForeColor = If(kasky = "", Color.White, Color.FromArgb(130, 135, 145)),
+                .BackColor = If(syy = "", Color.FromArgb(25, 35, 55), Color.FromArgb(225, 228, 232)),
+                .ForeColor = If(syy = "", Color.White, Color.FromArgb(130, 135, 145)),
                 .FlatStyle = FlatStyle.Flat,
                 .Font = New Font("Segoe UI", 9, FontStyle.Bold),
-                .Enabled = (kasky = "")}
+                .Enabled = (syy = "")}
             Dim btnKtEsikat As New Button() With {
                 .Text = "Esikatselu…", .Location = New Point(176, 390), .Size = New Size(100, 38),
-                .Enabled = (kasky = "")}
+                .Enabled = (syy = "")}
             Dim btnKtTulosta As New Button() With {
                 .Text = "Tulosta…", .Location = New Point(284, 390), .Size = New Size(100, 38),
-                .Enabled = (kasky = "")}
+                .Enabled = (syy = "")}
             AddHandler btnKt.Click, Sub()
                                         PaivitaTiedot()
                                         ' The job is built only after PaivitaTiedot, so it is made

@@ -42,8 +42,8 @@ Friend Class RaporttiPiirtaja
         Tayta(New RectangleF(Margin, y, PageWidth, 86), paaVari)
         Kirjoita("RAVINTOLASIMULAATIO 2026  ·  TULOSRAPORTTI", GetFont(7, FontStyle.Bold, False), HimmeaValkoinen, Margin + 14, y + 11)
         Kirjoita(Lyhenna(s.Otsikko, GetFont(15, FontStyle.Bold, False), 515), GetFont(15, FontStyle.Bold, False), Color.White, Margin + 14, y + 25)
-        Dim sub1 As String = p.Perustiedot.Nimi & "  |  " & p.Perustiedot.Konsepti & "  |  " & A4Piirtaja.SijaintiNimi(p.Sijainti.Tyyppi)
-        Kirjoita(Lyhenna(sub1, GetFont(8.5F, FontStyle.Regular, False), 515), GetFont(8.5F, FontStyle.Regular, False), HimmeaValkoinen, Margin + 14, y + 59)
+        Dim alaotsikko As String = p.Perustiedot.Nimi & "  |  " & p.Perustiedot.Konsepti & "  |  " & A4Piirtaja.SijaintiNimi(p.Sijainti.Tyyppi)
+        Kirjoita(Lyhenna(alaotsikko, GetFont(8.5F, FontStyle.Regular, False), 515), GetFont(8.5F, FontStyle.Regular, False), HimmeaValkoinen, Margin + 14, y + 59)
         ' Pistelaatikko
         Dim pistR As New RectangleF(591, y + 10, 178, 66)
         Tayta(pistR, Color.FromArgb(40, 255, 255, 255))
@@ -172,10 +172,10 @@ Friend Class RaporttiPiirtaja
             ' summed over months 1 to pk. With pk 0 the loop does not run.
             Dim sisa = p.Investoinnit.Where(Function(i) i.Kierros <= pk).ToList()
             If sisa.Count > 0 Then
-                Dim potSisa As Double = 0
-                For k As Integer = 1 To pk : potSisa += CalcEngine.LaskePoistot(p, k) : Next
+                Dim poistotSisa As Double = 0
+                For k As Integer = 1 To pk : poistotSisa += CalcEngine.LaskePoistot(p, k) : Next
                 r.Add(New RaporttiRivi("Investoinnit ja kampanjat",
-                    sisa.Count & " kpl, " & A4Piirtaja.Eur(sisa.Sum(Function(i) i.Hinta)) & " (poistot " & A4Piirtaja.Eur(potSisa) & ")", TekstiVari))
+                    sisa.Count & " kpl, " & A4Piirtaja.Eur(sisa.Sum(Function(i) i.Hinta)) & " (poistot " & A4Piirtaja.Eur(poistotSisa) & ")", TekstiVari))
             End If
         End If
         Return r
@@ -200,7 +200,7 @@ Friend Class RaporttiPiirtaja
         y += 18
 
         Dim lv0 As Double = 0, kate0 As Double = 0, kk0 As Integer = 0
-        Dim asiakasSumma0 As Double = 0, toki0 As Integer = 0
+        Dim asiakasSumma0 As Double = 0, kieltoKk0 As Integer = 0
         ' viim keeps the final month of the last played year. If no year was played, the total
         ' row shows only its label.
         Dim viim As New CalcEngine.KuukausiTila, onViim As Boolean = False
@@ -217,11 +217,11 @@ Friend Class RaporttiPiirtaja
             Else
                 Dim yh = CalcEngine.LaskeVuosiYhteenveto(historia, vv)
                 Dim lv As Double = yh("LVVuosi"), kate As Double = yh("TulosVuosi")
-                Dim toki As Integer = CInt(yh("ToimintakieltoKk"))
+                Dim kieltoKk As Integer = CInt(yh("ToimintakieltoKk"))
                 Dim loppu As CalcEngine.KuukausiTila = kk.Last()
                 Dim asiakasKk As Double = kk.Average(Function(k) k.AsiakasMaaraKk)
                 ' The asterisk refers to the closure footnote printed under the table.
-                solut(1) = kk.Count.ToString & If(toki > 0, "*", "")
+                solut(1) = kk.Count.ToString & If(kieltoKk > 0, "*", "")
                 solut(2) = A4Piirtaja.Keur(lv, False)
                 solut(3) = A4Piirtaja.Keur(kate, True) : varit(3) = If(kate < 0, Punainen, Vihrea)
                 ' Margin % is shown only for positive revenue; for example, 30 000 / 200 000
@@ -239,7 +239,7 @@ Friend Class RaporttiPiirtaja
                 lv0 += lv : kate0 += kate : kk0 += kk.Count
                 ' Customers are weighted by month count, so the total is a true monthly
                 ' average. 12 months at 400 and 6 at 600 give (4800 + 3600) / 18 = 467.
-                asiakasSumma0 += asiakasKk * kk.Count : toki0 += toki
+                asiakasSumma0 += asiakasKk * kk.Count : kieltoKk0 += kieltoKk
                 viim = loppu : onViim = True
             End If
             RiviSolut(solut, varit, leveys, y, False)
@@ -271,9 +271,9 @@ Friend Class RaporttiPiirtaja
         ' The border starts below the section title and ends under the total row. The footnote
         ' stays outside it.
         Reunus(New RectangleF(Margin, y0 + 16, PageWidth, y - y0 - 16), ViivaVari, 0.8F)
-        If toki0 > 0 Then
+        If kieltoKk0 > 0 Then
             y += 2
-            Kirjoita("* sisältää " & toki0 & " kk viranomaisen toimintakieltoa (ravintola suljettuna)", GetFont(6.5F, FontStyle.Italic, False), Punainen, Margin + 4, y)
+            Kirjoita("* sisältää " & kieltoKk0 & " kk viranomaisen toimintakieltoa (ravintola suljettuna)", GetFont(6.5F, FontStyle.Italic, False), Punainen, Margin + 4, y)
             y += 10
         End If
         ' Returns the height used, including the footnote when present.

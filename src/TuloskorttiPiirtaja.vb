@@ -378,8 +378,8 @@ Friend Class TuloskorttiPiirtaja
     Private Function TekstiLaatikko(otsikko As String, teksti As String, x As Single, y As Single,
                                     w As Single, h As Single, piirra As Boolean) As Single
         Dim fo = GetFont(6.8F, FontStyle.Regular, False)
-        Dim thk = Tekstilohko(teksti, fo, TekstiVari, x + 10, y + 22, w - 20, False)
-        Dim ka = 22 + thk + 8
+        Dim tekstinKorkeus = Tekstilohko(teksti, fo, TekstiVari, x + 10, y + 22, w - 20, False)
+        Dim ka = 22 + tekstinKorkeus + 8
         If piirra Then
             Dim r = New RectangleF(x, y, w, Math.Max(h, ka))
             Tayta(r, Color.FromArgb(250, 250, 251))

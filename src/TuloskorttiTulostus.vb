@@ -31,11 +31,11 @@ Public Module TuloskorttiTulostus
             onnistui As Boolean, Optional vuosi As Integer = 0) As TuloskorttiSisalto
         Dim laskettu As CalcEngine.PeliTila = peli
         CalcEngine.PaivitaTuloskortit(laskettu, PeliTallennus.OHJELMAVERSIO, False)
-        Dim ts_return As New TuloskorttiSisalto With {
+        Dim sisalto As New TuloskorttiSisalto With {
             .Peli = laskettu, .Paattynyt = paattynyt, .Onnistui = onnistui,
             .Tekija = RaporttiTulostus.ViimeTekija, .Ryhma = RaporttiTulostus.ViimeRyhma}
-        AsetaVuodet(ts_return, vuosi)
-        Return ts_return
+        AsetaVuodet(sisalto, vuosi)
+        Return sisalto
     End Function
 
     Public Sub AsetaVuodet(s As TuloskorttiSisalto, vuosi As Integer)
@@ -56,26 +56,26 @@ Public Module TuloskorttiTulostus
     End Sub
 
     Public Function Tyo(s As TuloskorttiSisalto) As TulostusTyo
-        Dim tt_sivut As New List(Of Integer)
+        Dim sivut As New List(Of Integer)
         ' 0 marks the summary page in the page list, so it must not collide with a real year
         ' number.
-        If s.Yhteenveto Then tt_sivut.Add(0)
-        tt_sivut.AddRange(s.Vuodet)
+        If s.Yhteenveto Then sivut.Add(0)
+        sivut.AddRange(s.Vuodet)
         Dim pohja As String = If(Not s.Yhteenveto AndAlso s.Vuodet.Count = 1,
             $"Tuloskortti_V{s.Vuodet(0)}", "Tuloskortit")
         Return New TulostusTyo With {
-            .Nimi = If(tt_sivut.Count = 1 AndAlso tt_sivut(0) > 0, "Tuloskortti", "Tuloskortit"),
+            .Nimi = If(sivut.Count = 1 AndAlso sivut(0) > 0, "Tuloskortti", "Tuloskortit"),
             .DokumenttiNimi = "RavintolaSimulaatio - tuloskortit",
             .EsikatseluOtsikko = "Tuloskorttien esikatselu",
-            .Sivuja = tt_sivut.Count,
+            .Sivuja = sivut.Count,
             .Piirra = Sub(g, sivu)
                           Using tp As New TuloskorttiPiirtaja(g, s)
                               ' Page numbers start at 1, so page n reads entry n-1. An entry of 0
                               ' draws the summary page; any other value is a year number.
-                              If tt_sivut(sivu - 1) = 0 Then
-                                  tp.Yhteenvetosivu(sivu, tt_sivut.Count)
+                              If sivut(sivu - 1) = 0 Then
+                                  tp.Yhteenvetosivu(sivu, sivut.Count)
                               Else
-                                  tp.YearPage(tt_sivut(sivu - 1), sivu, tt_sivut.Count)
+                                  tp.YearPage(sivut(sivu - 1), sivu, sivut.Count)
                               End If
                           End Using
                       End Sub,
