@@ -132,7 +132,7 @@ Public Class AikajanaDialogi
                                  Optional perustiedot As CalcEngine.RavintolaPerustiedot? = Nothing) As String
     Dim t As New System.Text.StringBuilder()
     Dim c As String = Environment.NewLine
-    Dim haiziot As List(Of CalcEngine.AikajanaTapahtuma) = CalcEngine.LuoAikajana(sijainti)
+    Dim hairiot As List(Of CalcEngine.AikajanaTapahtuma) = CalcEngine.LuoAikajana(sijainti)
 
     If ennuste IsNot Nothing AndAlso ennuste.Count > 0 Then
       t.Append(KassaEnnusteTeksti(ennuste) & c & c)
@@ -143,11 +143,11 @@ Public Class AikajanaDialogi
     End If
 
     t.Append("YMPÄRISTÖHÄIRIÖT" & c)
-    If haiziot.Count = 0 Then
+    If hairiot.Count = 0 Then
       t.Append("• Ei valittuja häiriöitä. Kausivaihtelu tulee sijaintityypistä ja ankkureista." & c)
     End If
     Dim viimeMaaraaika As Integer = 0
-    For Each h As CalcEngine.AikajanaTapahtuma In haiziot
+    For Each h As CalcEngine.AikajanaTapahtuma In hairiot
       Dim v As String = "kausikerroin " & AikajanaKontrolli.Kerroin(h.KausiVaikutus)
       Select Case h.Kind
         ' Only kinds 1–3 produce a line; any other Kind is silently left out of the list.

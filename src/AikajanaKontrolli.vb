@@ -362,8 +362,8 @@ Public Class AikajanaKontrolli
 
             ' Month letters are shown only when a column is at least 9 px wide.
             If s.Width >= 9 Then
-                Dim reunahunta = (kk - 1) Mod 12
-                TextRenderer.DrawText(g, KIRJAIMET(reunahunta), fB,
+                Dim kkIndeksi = (kk - 1) Mod 12
+                TextRenderer.DrawText(g, KIRJAIMET(kkIndeksi), fB,
                                       New Rectangle(CInt(s.X), viivaY + 1, CInt(Math.Ceiling(s.Width)), KkRivi),
                                       VARI_HIMMEA, TextFormatFlags.HorizontalCenter Or TextFormatFlags.NoPadding)
             End If
@@ -649,16 +649,16 @@ Public Class AikajanaKontrolli
             End Using
             ' Investments of one month share one marker showing their first letters, e.g. Terassi
             ' and Remontti give "TR".
-            Dim yhtenaisestiNimi = String.Concat(ryhma.Select(Function(x) InvLyhyt(x.Kind).Substring(0, 1)))
-            Dim koko = TextRenderer.MeasureText(g, yhtenaisestiNimi, f, Size.Empty, TextFormatFlags.NoPadding)
+            Dim alkukirjaimet = String.Concat(ryhma.Select(Function(x) InvLyhyt(x.Kind).Substring(0, 1)))
+            Dim koko = TextRenderer.MeasureText(g, alkukirjaimet, f, Size.Empty, TextFormatFlags.NoPadding)
             If koko.Width > s.Width Then
                 ' If that does not fit the column, a single investment keeps one letter and
                 ' several show their count.
-                yhtenaisestiNimi = If(ryhma.Count() <= 1, yhtenaisestiNimi.Substring(0, 1),
+                alkukirjaimet = If(ryhma.Count() <= 1, alkukirjaimet.Substring(0, 1),
                     ryhma.Count().ToString())
             End If
             If s.Width >= 8 Then
-                TextRenderer.DrawText(g, yhtenaisestiNimi, f, New Rectangle(CInt(s.X), y, CInt(Math.Ceiling(s.Width)), h),
+                TextRenderer.DrawText(g, alkukirjaimet, f, New Rectangle(CInt(s.X), y, CInt(Math.Ceiling(s.Width)), h),
                                       Color.White, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or
                                                     TextFormatFlags.NoPadding)
             End If
@@ -672,23 +672,23 @@ Public Class AikajanaKontrolli
             ' last group.
             Dim raja = If(i >= ryhmiteltyna.Count() - 1, ClientSize.Width - 2, Sarake(ryhmiteltyna(i + 1).Key).X - 3)
             ' Wide mode adds prices in k€ with at most one decimal, e.g. 12500 gives "12,5 k€".
-            Dim pitkinkint = String.Join(" + ", ryhma.Select(Function(x) InvLyhyt(x.Kind) & If(_laaja, " " & ((x.Hinta / 1000).ToString("0.#", FI) & " k€"), "")))
-            Dim koko = TextRenderer.MeasureText(g, pitkinkint, f, Size.Empty, TextFormatFlags.NoPadding)
+            Dim nimiTeksti = String.Join(" + ", ryhma.Select(Function(x) InvLyhyt(x.Kind) & If(_laaja, " " & ((x.Hinta / 1000).ToString("0.#", FI) & " k€"), "")))
+            Dim koko = TextRenderer.MeasureText(g, nimiTeksti, f, Size.Empty, TextFormatFlags.NoPadding)
             ' The longest form is shortened step by step. Wide mode first drops prices. Groups
             ' then try "Terassi +2" and then "3 kpl". A label that still does not fit is left out.
             If s.Right + 2 + koko.Width > raja AndAlso _laaja Then
-                pitkinkint = String.Join(" + ", ryhma.Select(Function(x) InvLyhyt(x.Kind)))
-                koko = TextRenderer.MeasureText(g, pitkinkint, f, Size.Empty, TextFormatFlags.NoPadding)
+                nimiTeksti = String.Join(" + ", ryhma.Select(Function(x) InvLyhyt(x.Kind)))
+                koko = TextRenderer.MeasureText(g, nimiTeksti, f, Size.Empty, TextFormatFlags.NoPadding)
             End If
             If s.Right + 2 + koko.Width > raja AndAlso ryhma.Count() > 1 Then
                 For Each lyhennetty In {InvLyhyt(ryhma.First.Kind) & " +" & (ryhma.Count() - 1).ToString(), ryhma.Count().ToString() & " kpl"}
-                    pitkinkint = lyhennetty
-                    koko = TextRenderer.MeasureText(g, pitkinkint, f, Size.Empty, TextFormatFlags.NoPadding)
+                    nimiTeksti = lyhennetty
+                    koko = TextRenderer.MeasureText(g, nimiTeksti, f, Size.Empty, TextFormatFlags.NoPadding)
                     If s.Right + 2 + koko.Width <= raja Then Exit For
                 Next
             End If
             If s.Right + 2 + koko.Width <= raja Then
-                TextRenderer.DrawText(g, pitkinkint, f, New Point(CInt(s.Right + 2), CInt(y + (h - koko.Height) / 2)),
+                TextRenderer.DrawText(g, nimiTeksti, f, New Point(CInt(s.Right + 2), CInt(y + (h - koko.Height) / 2)),
                                       INV_REUNA, TextFormatFlags.Left Or TextFormatFlags.NoPadding)
             End If
         Next
@@ -698,13 +698,13 @@ Public Class AikajanaKontrolli
     Private Sub PiirraTulosrivi(g As Graphics, y As Integer, h As Integer, f As Font)
         ' Starting at 1 € keeps the division below defined when every result is zero.
         Dim huippuEur As Double = 1.0
-        Dim dum As Boolean
+        Dim onToteutunut As Boolean
         For kk = 1 To _kuukausia
-            Dim x = KuukaudenTulos(kk, dum)
+            Dim x = KuukaudenTulos(kk, onToteutunut)
             If x.HasValue Then huippuEur = Math.Max(huippuEur, Math.Abs(x.Value))
         Next
         For kk = 1 To _kuukausia
-            Dim tulos = KuukaudenTulos(kk, dum)
+            Dim tulos = KuukaudenTulos(kk, onToteutunut)
             If Not tulos.HasValue Then Continue For
             Dim s = Sarake(kk)
             Dim vari As Color = If(tulos.Value >= 0, TULOS_PLUS, TULOS_MIINUS)
@@ -714,14 +714,14 @@ Public Class AikajanaKontrolli
             Dim voima As Double = 0.25 + 0.75 * Math.Min(1.0, Math.Abs(tulos.Value) / huippuEur)
             ' Alpha is 255 × strength for actual months and 110 × strength for forecasts. For
             ' 0.4375 that is 112 and 48.
-            Dim peitto As Integer = CInt(If(dum, 255 * voima, 110 * voima))
+            Dim peitto As Integer = CInt(If(onToteutunut, 255 * voima, 110 * voima))
             Dim pala As New RectangleF(s.X + 1, y, Math.Max(2, s.Width - 2), h)
             Using pb As New SolidBrush(Color.FromArgb(peitto, vari))
                 g.FillRectangle(pb, pala)
             End Using
             ' Only forecast cells get an outline, which tells them apart from filled actual
             ' months.
-            If Not dum Then
+            If Not onToteutunut Then
                 Using rp As New Pen(vari)
                     g.DrawRectangle(rp, pala.X, pala.Y, pala.Width - 1, pala.Height - 1)
                 End Using
@@ -732,7 +732,7 @@ Public Class AikajanaKontrolli
             If TextRenderer.MeasureText(g, luku, f, Size.Empty, TextFormatFlags.NoPadding).Width <= s.Width - 1 Then
                 ' White text only on actual cells strong enough to contrast with it.
                 TextRenderer.DrawText(g, luku, f, Rectangle.Round(pala),
-                                      If(dum AndAlso voima > 0.55, Color.White, vari),
+                                      If(onToteutunut AndAlso voima > 0.55, Color.White, vari),
                                       TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or
                                       TextFormatFlags.NoPadding)
             End If
@@ -940,7 +940,7 @@ Public Class AikajanaKontrolli
                 Dim koko As Size = TextRenderer.MeasureText(g, luku, f, Size.Empty, TextFormatFlags.NoPadding)
                 Dim x As Single = alue.X + 4
                 Dim tY As Single = alue.Y + 2
-                Dim vapaus As Single = -1
+                Dim suurinEtaisyys As Single = -1
 
                 ' All four corners are tried. The chosen one has the greatest vertical gap to the
                 ' nearest cash or minimum point under the label's width. A corner with no points
@@ -949,18 +949,18 @@ Public Class AikajanaKontrolli
                     For Each alhaalla In {False, True}
                         Dim lX As Single = If(oikealla, alue.Right - koko.Width - 4, alue.X + 4)
                         Dim lY As Single = If(alhaalla, alue.Bottom - koko.Height - 3, alue.Y + 2)
-                        Dim lahinto As Single = Single.MaxValue
+                        Dim lahinEtaisyys As Single = Single.MaxValue
                         For i As Integer = 0 To kassaPisteet.Count - 1
                             If kassaPisteet(i).X >= lX - 6 AndAlso kassaPisteet(i).X <= lX + koko.Width + 6 Then
                                 For Each a As Single In {kassaPisteet(i).Y, minimiPisteet(i).Y}
                                     ' A point inside the label's vertical span scores 0.
                                     Dim e = If(a < lY, lY - a, If(a > lY + koko.Height, a - lY - koko.Height, 0))
-                                    lahinto = Math.Min(lahinto, e)
+                                    lahinEtaisyys = Math.Min(lahinEtaisyys, e)
                                 Next
                             End If
                         Next
-                        If lahinto > vapaus Then
-                            vapaus = lahinto
+                        If lahinEtaisyys > suurinEtaisyys Then
+                            suurinEtaisyys = lahinEtaisyys
                             x = lX
                             tY = lY
                         End If

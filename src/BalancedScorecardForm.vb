@@ -183,8 +183,8 @@ Public Partial Class BalancedScorecardForm
             Dim vuosiNro2 = vuosiNro
             ' A fresh instance is used per year so that the border colour and tooltip reflect this
             ' year's card.
-            Dim korttiVarastoolla As New Tuloskortti
-            Dim pelattu = HaeTuloskortti(_peli, vuosiNro2, korttiVarastoolla)
+            Dim vuodenKortti As New Tuloskortti
+            Dim pelattu = HaeTuloskortti(_peli, vuosiNro2, vuodenKortti)
             Dim nappi As New Button With {
                 .Text = "V" & vuosiNro2,
                 .Size = New Size(44, 24),
@@ -198,9 +198,9 @@ Public Partial Class BalancedScorecardForm
                 .Enabled = pelattu AndAlso vuosiNro2 <> _vuosi,
                 .Cursor = Cursors.Hand
             }
-            nappi.FlatAppearance.BorderColor = If(pelattu, KokonaisVari(korttiVarastoolla.Kokonaistila), Color.FromArgb(55, 68, 92))
+            nappi.FlatAppearance.BorderColor = If(pelattu, KokonaisVari(vuodenKortti.Kokonaistila), Color.FromArgb(55, 68, 92))
             _vihje.SetToolTip(nappi,
-                If(pelattu, $"Vuosi {vuosiNro2}: {BscTilaTeksti(korttiVarastoolla.Kokonaistila).ToLower()}",
+                If(pelattu, $"Vuosi {vuosiNro2}: {BscTilaTeksti(vuodenKortti.Kokonaistila).ToLower()}",
                             $"Vuosi {vuosiNro2}: ei tuloskorttia (vuotta ei ole pelattu kokonaan)"))
             ' The year switch is posted with BeginInvoke because NaytaVuosi disposes every control
             ' on the form, including this button. Deferring the switch lets the click handler

@@ -73,8 +73,7 @@ Public Class KuljetusForm
             New Label() With {.Text = "Kuljetus kannattaa vain, jos se tuo lisämyyntiä eikä syö omaa salimyyntiä. Kokeile eri sopimuksia — laskelma päivittyy heti.", .Font = New Font("Segoe UI", 9), .ForeColor = Color.FromArgb(250, 225, 190), .AutoSize = True, .Location = New Point(22, 42)}})
         Controls.Add(ots)
 
-        Dim vaali = New Panel With {.Location = New Point(10, 80), .Size = New Size(520, 660), .AutoScroll = True}
-        Dim vasen = vaali
+        Dim vasen = New Panel With {.Location = New Point(10, 80), .Size = New Size(520, 660), .AutoScroll = True}
 
         Dim grpMalli = New GroupBox With {.Text = "Toimitusmalli", .Location = New Point(10, 6), .Size = New Size(490, 150), .Font = New Font("Segoe UI", 9, FontStyle.Bold)}
         Dim mallit = {
@@ -303,13 +302,13 @@ Public Class KuljetusForm
         _peli.KuljetusTaukoKk = 0
         _peli.KuljetusAlustaLopettanut = False
 
-        Dim vlivaraus = _peli
+        Dim laskentaPeli = _peli
         ' The investment is added before the buffer recommendation, so LaskeEnnustePuskuriSuositus
         ' sees a game state that already includes it.
-        If OnLuvanvaraisia(vlivaraus.Myyntirakenne) AndAlso Not AnniskeluSuunniteltu(vlivaraus) Then
-            LisaaInvestointi(vlivaraus, LuoInvestointi(5, 1, 2))
+        If OnLuvanvaraisia(laskentaPeli.Myyntirakenne) AndAlso Not AnniskeluSuunniteltu(laskentaPeli) Then
+            LisaaInvestointi(laskentaPeli, LuoInvestointi(5, 1, 2))
         End If
-        _peli.PuskuriSuositusAlussa = LaskeEnnustePuskuriSuositus(vlivaraus, 1.0, 250.0)
+        _peli.PuskuriSuositusAlussa = LaskeEnnustePuskuriSuositus(laskentaPeli, 1.0, 250.0)
 
         ' The draft is saved before MerkitsePeliin and cleared only after it, so that call sees
         ' this step's values.
@@ -415,13 +414,13 @@ Public Class KuljetusForm
         Dim er = LaskeTilausLaskelma(s, _peli.Myyntirakenne, korotus, KuljetusTyoPerTilaus(_peli))
         ' Dining-room column: commission, packaging and delivery rows are zero. The first row is
         ' the entered order value itself.
-        Dim salienat = {s.TilausKeskiostos, er("SaliLV"), 0.0, er("SaliRaakaAine"), 0.0, 0.0,
+        Dim saliArvot = {s.TilausKeskiostos, er("SaliLV"), 0.0, er("SaliRaakaAine"), 0.0, 0.0,
                         er("SaliMuut"), er("SaliJaa")}
-        Dim kuljeot = {er("Hinta"), er("LV"), er("Komissio"), er("RaakaAine"), er("Pakkaus"),
+        Dim kuljetusArvot = {er("Hinta"), er("LV"), er("Komissio"), er("RaakaAine"), er("Pakkaus"),
                        er("Kuljetus"), er("Muut"), er("Jaa")}
         For i = 0 To 7
-            _tauluSali(i).Text = salienat(i).ToString("N2") & " €"
-            _tauluKuljetus(i).Text = kuljeot(i).ToString("N2") & " €"
+            _tauluSali(i).Text = saliArvot(i).ToString("N2") & " €"
+            _tauluKuljetus(i).Text = kuljetusArvot(i).ToString("N2") & " €"
         Next
         ' Green when delivery leaves at least as much as the dining room, amber when positive but
         ' less, red at zero or below.

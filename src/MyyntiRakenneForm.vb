@@ -283,9 +283,9 @@ Public Class MyyntiRakenneForm
                                          rakOlet.KahviKate, rakOlet.MuuKate}
 
         ' Kateviestit per ryhmä
-        Dim kateViestt(5) As String
+        Dim kateTekstit(5) As String
         For i = 0 To 5
-            kateViestt(i) = $"{oletOsuudet(i):0}% / {oletKatteet(i):0}%"
+            kateTekstit(i) = $"{oletOsuudet(i):0}% / {oletKatteet(i):0}%"
         Next
 
         For i = 0 To 5
@@ -325,7 +325,7 @@ Public Class MyyntiRakenneForm
             AddHandler nudK.ValueChanged, AddressOf KenttaMuuttui
 
             Dim lblVinkki As New Label With {
-                .Text = kateViestt(i),
+                .Text = kateTekstit(i),
                 .Location = New Point(305, 10), .Size = New Size(80, 16),
                 .Font = New Font("Segoe UI", 7.5, FontStyle.Italic),
                 .ForeColor = Color.Gray
@@ -807,11 +807,11 @@ Public Class MyyntiRakenneForm
         If lblKeskiostosSopivuus IsNot Nothing Then
             Dim sopivuusVaroitus As String = KeskiostosVaroitus(_perustiedot, _sijainti, Convert.ToDouble(nudKeskiostos.Value))
             Dim hintaTaso As Double = HyvaksyttyKeskiostos(_perustiedot, _sijainti)
-            Dim kasvaja As Double = HintaSopivuus(tila)
+            Dim sopivuus As Double = HintaSopivuus(tila)
             ' An empty string from KeskiostosVaroitus means the purchase fits. The warning texts
             ' check the concept's typical range first, and only then the location's price level.
             If sopivuusVaroitus = "" Then
-                lblKeskiostosSopivuus.Text = $"✓ Sijainnin hintataso noin {hintaTaso:N0} € · asiakasmäärä × {kasvaja:N2}"
+                lblKeskiostosSopivuus.Text = $"✓ Sijainnin hintataso noin {hintaTaso:N0} € · asiakasmäärä × {sopivuus:N2}"
                 lblKeskiostosSopivuus.ForeColor = Color.FromArgb(40, 110, 60)
             Else
                 Dim profiili As KonseptiProfiili = Konsepti(_perustiedot)
@@ -823,7 +823,7 @@ Public Class MyyntiRakenneForm
                         "⚠ Korkea konseptille " & vali,
                         If(os < hintaTaso,
                             $"⚠ Selvästi alle hintatason (noin {hintaTaso:N0} €)",
-                            $"⚠ Yli sijainnin hintatason (noin {hintaTaso:N0} €)"))) & $" · asiakkaat × {kasvaja:N2}"
+                            $"⚠ Yli sijainnin hintatason (noin {hintaTaso:N0} €)"))) & $" · asiakkaat × {sopivuus:N2}"
                 lblKeskiostosSopivuus.ForeColor = Color.FromArgb(170, 50, 30)
             End If
             ' The one shared ToolTip is reused on every recalculation. SetToolTip replaces the

@@ -335,13 +335,13 @@ Partial Public Class SijaintiForm
         }
         pnlTulos.Controls.Add(erotin)
 
-        Dim kSuo_otsikko As New Label With {
+        Dim lblKonseptiOtsikko As New Label With {
             .Location = New Point(12, 378), .Size = New Size(370, 16),
             .Font = New Font("Segoe UI", 8, FontStyle.Bold),
             .ForeColor = Color.DimGray,
             .Text = "Sopivat ravintolakonseptit tähän sijaintiin:"
         }
-        pnlTulos.Controls.Add(kSuo_otsikko)
+        pnlTulos.Controls.Add(lblKonseptiOtsikko)
 
         lblKonseptiSuositus = New Label With {
             .Location = New Point(12, 398), .Size = New Size(370, 80),
@@ -553,23 +553,23 @@ Partial Public Class SijaintiForm
         prgOstovoima.Value = Math.Min(100, ostovoima)
 
         ' ── Asiakasmäärä (keskimääräinen asiakasprofiili) ──
-        Dim kaupunkitaktori As Integer
+        Dim esimerkkiPaikat As Integer
         ' This value becomes the indoor seat count of the sample restaurant used for the estimate.
         ' A city-centre site, for example, is modelled with 60 seats, and an unknown type uses 60
         ' too.
         Select Case _sijainti.Tyyppi
-            Case "kantakaupunki" : kaupunkitaktori = 60
-            Case "kauppakeskus_iso" : kaupunkitaktori = 80
-            Case "kauppakeskus_lahio" : kaupunkitaktori = 50
-            Case "toimisto" : kaupunkitaktori = 50
-            Case "lahio" : kaupunkitaktori = 40
-            Case Else : kaupunkitaktori = 60
+            Case "kantakaupunki" : esimerkkiPaikat = 60
+            Case "kauppakeskus_iso" : esimerkkiPaikat = 80
+            Case "kauppakeskus_lahio" : esimerkkiPaikat = 50
+            Case "toimisto" : esimerkkiPaikat = 50
+            Case "lahio" : esimerkkiPaikat = 40
+            Case Else : esimerkkiPaikat = 60
         End Select
 
         ' When a terrace is possible, 30 terrace seats are added to the indoor seats.
         Dim terassiKerroin As Integer = If(_sijainti.AnkkuriTerassi, 30, 0)
         Dim perustiedotLaskenta As New CalcEngine.RavintolaPerustiedot()
-        perustiedotLaskenta.AsiakaspaikatSisalla = kaupunkitaktori
+        perustiedotLaskenta.AsiakaspaikatSisalla = esimerkkiPaikat
         perustiedotLaskenta.AsiakaspaikatTerassi = terassiKerroin
 
         Dim tilaLaskenta As New CalcEngine.PeliTila()
@@ -607,23 +607,23 @@ Partial Public Class SijaintiForm
         ' ── Sijainnin yleisluokka ──
         Dim yhdistetty As Integer = CInt(ohikulku * 0.35 + oleskelu * 0.35 + ostovoima * 0.3)
         Dim luokka As String
-        Dim vaari As Color
+        Dim vari As Color
         ' The bands are 75 and above, 55–74, 38–54 and below 38.
         If yhdistetty >= 75 Then
             luokka = "Erinomainen sijainti"
-            vaari = Color.FromArgb(30, 100, 50)
+            vari = Color.FromArgb(30, 100, 50)
         ElseIf yhdistetty >= 55 Then
             luokka = "Hyvä sijainti"
-            vaari = Color.FromArgb(40, 80, 60)
+            vari = Color.FromArgb(40, 80, 60)
         ElseIf yhdistetty >= 38 Then
             luokka = "Kohtalainen sijainti — riskit huomioitava"
-            vaari = Color.FromArgb(160, 100, 0)
+            vari = Color.FromArgb(160, 100, 0)
         Else
             luokka = "Riskisijainti — harkitse uudelleen"
-            vaari = Color.FromArgb(160, 40, 40)
+            vari = Color.FromArgb(160, 40, 40)
         End If
         lblSijaintiLuokka.Text = luokka
-        lblSijaintiLuokka.ForeColor = vaari
+        lblSijaintiLuokka.ForeColor = vari
 
         ' ── Konseptisuositus ──
         lblKonseptiSuositus.Text = LaskeKonseptiSuositus(oleskelu, ostovoima)
@@ -686,20 +686,20 @@ Partial Public Class SijaintiForm
     End Function
 
     Private Function LaskeKonseptiSuositus(olesk As Integer, ostovoima As Integer) As String
-        Dim soopat As New List(Of String)
+        Dim konseptit As New List(Of String)
         ' Several concepts can apply at once. Fine dining needs both dwell potential of at least
         ' 65 and purchasing power of at least 75.
-        If olesk >= 65 AndAlso ostovoima >= 75 Then soopat.Add("Fine dining / à la carte")
-        If olesk >= 50 Then soopat.Add("Kahvila-ravintola")
-        If chkTyonantaja.Checked OrElse HaeValittuSijaintiTyyppi() = "toimisto" Then soopat.Add("Lounasravintola")
-        If chkTerassi.Checked AndAlso olesk >= 50 Then soopat.Add("Terassiravintola (kesä)")
-        If ostovoima < 60 Then soopat.Add("Edullinen pikaruoka / take away")
+        If olesk >= 65 AndAlso ostovoima >= 75 Then konseptit.Add("Fine dining / à la carte")
+        If olesk >= 50 Then konseptit.Add("Kahvila-ravintola")
+        If chkTyonantaja.Checked OrElse HaeValittuSijaintiTyyppi() = "toimisto" Then konseptit.Add("Lounasravintola")
+        If chkTerassi.Checked AndAlso olesk >= 50 Then konseptit.Add("Terassiravintola (kesä)")
+        If ostovoima < 60 Then konseptit.Add("Edullinen pikaruoka / take away")
 
         ' The empty case occurs when dwell potential is below 50, purchasing power is at least 60,
         ' there is no large employer and the type is not toimisto.
-        If soopat.Count = 0 Then Return "Valitse enemmän tietoja tarkemman suosituksen saamiseksi"
+        If konseptit.Count = 0 Then Return "Valitse enemmän tietoja tarkemman suosituksen saamiseksi"
         ' Line breaks split the list over lines in the fixed-size 80-pixel label.
-        Return String.Join(vbLf, soopat.Select(Function(s) "  • " & s))
+        Return String.Join(vbLf, konseptit.Select(Function(s) "  • " & s))
     End Function
 
     ''' <summary>

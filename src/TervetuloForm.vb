@@ -1173,8 +1173,8 @@ Public Class TervetuloForm
             tmrLuvut.Stop()
             PeliTallennus.LadattuMuokatusta = False
             PerustamisLuonnos.Tyhjenna() ' uusi peli alkaa aina puhtaasta oletuslomakkeesta
-            Dim siroForm As New SijaintiForm(Nothing, False)
-            siroForm.Show()
+            Dim sijaintiNakyma As New SijaintiForm(Nothing, False)
+            sijaintiNakyma.Show()
             ' Hidden, not closed, so OnFormClosed does not run and the application keeps going
             ' with SijaintiForm on screen.
             Me.Hide()
@@ -1226,8 +1226,8 @@ Public Class TervetuloForm
             tmrAnimaatio.Stop()
             tmrLuvut.Stop()
             PeliTallennus.LadattuMuokatusta = False
-            Dim siroForm As New SijaintiForm(Nothing, False)
-            siroForm.Show()
+            Dim sijaintiNakyma As New SijaintiForm(Nothing, False)
+            sijaintiNakyma.Show()
             Me.Hide()
         End If
     End Sub

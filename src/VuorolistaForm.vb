@@ -288,17 +288,17 @@ Public Class VuorolistaForm
                 Dim oikeus As Double = LomaaVoiMerkita(_vl, e.RowIndex, kuukausiInd)
                 ' Days are stored as whole numbers, and negative input becomes 0. Math.Round
                 ' rounds halves to even, so 2.5 becomes 2 and 3.5 becomes 4.
-                Dim taydNyt As Double = Math.Max(0, Math.Round(pv))
+                Dim paivat As Double = Math.Max(0, Math.Round(pv))
                 ' The stored value is capped at what LomaaVoiMerkita allows. The warning below
                 ' reports both the allowed and the requested days.
-                _vl.LomaPaivat(e.RowIndex * 60 + kuukausiInd - 1) = Math.Min(oikeus, taydNyt)
-                If taydNyt > oikeus Then
+                _vl.LomaPaivat(e.RowIndex * 60 + kuukausiInd - 1) = Math.Min(oikeus, paivat)
+                If paivat > oikeus Then
                     Dim lkNro As Integer = LomakausiKierroksella(kuukausiInd)
                     lblLomaInfo.ForeColor = Color.FromArgb(170, 40, 40)
                     lblLomaInfo.Text = If(lkNro < 1,
                         $"⚠ {ROOLI_NIMET(e.RowIndex)}, {LYHYET(e.ColumnIndex)}kuu V1: lomaa ei ole vielä ansaittu. " &
                         "Ensimmäinen lomakausi alkaa toukokuussa (6 pv / hlö).",
-                        $"⚠ {ROOLI_NIMET(e.RowIndex)}, {LYHYET(e.ColumnIndex)}kuu V{Vuosi}: merkitty {oikeus:0} pv ({taydNyt:0} ei mahdu). " &
+                        $"⚠ {ROOLI_NIMET(e.RowIndex)}, {LYHYET(e.ColumnIndex)}kuu V{Vuosi}: merkitty {oikeus:0} pv ({paivat:0} ei mahdu). " &
                         $"Lomakauden V{lkNro} oikeus on {LomaOikeus(_vl, e.RowIndex, lkNro):0} pv" &
                         If(OnKesalomakausi(kuukausiInd), $", kesäloma enintään {KesalomaMax(_vl, e.RowIndex, lkNro):0} pv.", "."))
                 Else

@@ -310,7 +310,7 @@ Public Class VuosiYhteenvetoForm
                 .Size = New Size(28, 16), .BackColor = Color.FromArgb(40, 55, 40),
                 .Tag = "trendi_" & v
             }
-            Dim vNkr = New Label With {
+            Dim lblVuosiNro = New Label With {
                 .Text = "V" & v, .Location = New Point(24 + (v - 1) * 100, 140),
                 .Size = New Size(24, 12), .Font = New Font("Segoe UI", 7),
                 .ForeColor = Color.DimGray, .TextAlign = ContentAlignment.MiddleCenter
@@ -324,7 +324,7 @@ Public Class VuosiYhteenvetoForm
                 .TextAlign = ContentAlignment.MiddleCenter,
                 .Tag = "trendiarvo_" & v
             }
-            trendiBox.Controls.AddRange({piste, vNkr, vArvo})
+            trendiBox.Controls.AddRange({piste, lblVuosiNro, vArvo})
             If v <= 5 Then ReDim Preserve _trendiPisteet(4) : _trendiPisteet(v - 1) = piste
         Next
         oikeaPalsta.Controls.Add(trendiBox)
@@ -534,9 +534,9 @@ Public Class VuosiYhteenvetoForm
             ' With maxLv = 0 every ratio is 0, which avoids a division by zero.
             Dim ratio = If(maxLv > 0, kkLv(kk) / maxLv, 0)
             ' At most 112 px of the 120 px frame. Example: ratio 0.5 → 56 px tall, top at y = 64.
-            Dim piiirteille = CInt(ratio * 112)
-            _kausiPalkit(kk).Size = New Size(30, piiirteille)
-            _kausiPalkit(kk).Location = New Point(0, 120 - piiirteille)
+            Dim palkinKorkeus = CInt(ratio * 112)
+            _kausiPalkit(kk).Size = New Size(30, palkinKorkeus)
+            _kausiPalkit(kk).Location = New Point(0, 120 - palkinKorkeus)
             _kausiPalkit(kk).BackColor = If(ratio >= 0.85, Color.FromArgb(40, 140, 70),
                                           If(ratio >= 0.65, Color.FromArgb(40, 55, 40),
                                           If(ratio >= 0.5, Color.FromArgb(160, 120, 0),
@@ -613,10 +613,10 @@ Public Class VuosiYhteenvetoForm
         Dim kuvKm = 108 ' käytettävissä oleva korkeus pikseleinä
         ' The span covers the highest gain plus the deepest loss and is at least 1, so the
         ' divisions below cannot be by zero.
-        Dim jatkoLiTehtävä = Math.Max(1, maxArvo + Math.Abs(minArvo))
+        Dim vaihteluvali = Math.Max(1, maxArvo + Math.Abs(minArvo))
         ' Example: max 80 000 and min −20 000 give span 100 000 and nollaY = 22 + 86 = 108. A year
         ' at −20 000 then reaches y = 130.
-        Dim nollaY = 22 + CInt(kuvKm * (maxArvo / jatkoLiTehtävä))
+        Dim nollaY = 22 + CInt(kuvKm * (maxArvo / vaihteluvali))
         ' Only when every year is exactly 0. Otherwise nollaY would be 22, at the top edge.
         If maxArvo + Math.Abs(minArvo) <= 0 Then nollaY = 120
 
@@ -634,7 +634,7 @@ Public Class VuosiYhteenvetoForm
                 _trendiPisteet(v).Visible = v < _vuosi
                 If v < _vuosi Then
                     Dim piirre = arvot(v)
-                    Dim yPx = nollaY - CInt(kuvKm * (piirre / jatkoLiTehtävä))
+                    Dim yPx = nollaY - CInt(kuvKm * (piirre / vaihteluvali))
                     Dim ylempi = Math.Min(yPx, nollaY)
                     ' At least 2 px tall, so a year with a result of 0 is still visible.
                     Dim korkeus = Math.Max(2, Math.Abs(nollaY - yPx))
@@ -774,17 +774,17 @@ Public Class VuosiYhteenvetoForm
         If vuosiData.ContainsKey("KuljetusKuukaudet") AndAlso vuosiData("KuljetusKuukaudet") > 0 Then
             ' These Kuljetus keys are read without a check. They must be present whenever
             ' KuljetusKuukaudet is above 0.
-            Dim kuljeNetto = vuosiData("KuljetusNetto")
+            Dim kuljetuksenNetto = vuosiData("KuljetusNetto")
             sc.AppendLine()
             sc.AppendLine($"Kotiinkuljetus {vuosiData("KuljetusKuukaudet"):N0} kk: {vuosiData("KuljetusTilaukset"):N0} tilausta, " &
                           $"myynti {vuosiData("KuljetusLV") / 1000:N0} k€ (alv 0).")
             sc.AppendLine($"  Komissiot {vuosiData("KuljetusKomissio") / 1000:N1} k€, kuljetuksen tulos " &
                           $"{vuosiData("KuljetusTulos") / 1000:N1} k€, salista menetetty kate " &
                           $"{vuosiData("KuljetusSaliMenetysKate") / 1000:N1} k€.")
-            If kuljeNetto >= 0 Then
-                sc.AppendLine($"✓ Nettovaikutus +{kuljeNetto / 1000:N1} k€ — kuljetus toi lisäkatetta.")
+            If kuljetuksenNetto >= 0 Then
+                sc.AppendLine($"✓ Nettovaikutus +{kuljetuksenNetto / 1000:N1} k€ — kuljetus toi lisäkatetta.")
             Else
-                sc.AppendLine($"⚠ Nettovaikutus {kuljeNetto / 1000:N1} k€ — kuljetus söi enemmän kuin toi.")
+                sc.AppendLine($"⚠ Nettovaikutus {kuljetuksenNetto / 1000:N1} k€ — kuljetus söi enemmän kuin toi.")
                 sc.AppendLine("  Tarkista komissio, hinnankorotus, toimituspäivät ja salista siirtyvien osuus.")
             End If
             If vuosiData("KuljetusMaksKuormitus") > 0.9 Then
@@ -887,8 +887,8 @@ Public Class VuosiYhteenvetoForm
             ' The second argument is True only when KassaYhteensa is above 0. The normal end at
             ' 852 always passes True.
             Dim kassaVaru = _peli.KassaYhteensa
-            Dim lapivuusData = New LoppuAnalyysiForm(_peli, kassaVaru > 0)
-            lapivuusData.Show()
+            Dim loppuLomake = New LoppuAnalyysiForm(_peli, kassaVaru > 0)
+            loppuLomake.Show()
             Hide()
         End If
     End Sub
