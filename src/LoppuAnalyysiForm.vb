@@ -618,7 +618,7 @@ Public Class LoppuAnalyysiForm
         ' revenue gives 0.
         Dim lvpros = If(kokonaisLV > 0, (kokonaisTulos - kokonaisPoistot) / kokonaisLV * 100, 0)
 
-        ' Kept in fields because LaSkeTalousArvio prints these totals, so it must run after this
+        ' Kept in fields because LaskeTalousArvio prints these totals, so it must run after this
         ' point.
         _kokonaisPoistot = kokonaisPoistot
         _kokonaisInvestoinnit = kokonaisInvestoinnit
@@ -792,10 +792,10 @@ Public Class LoppuAnalyysiForm
         ' The call order here sets the section order in the report, because AsetaAnalyysiOsa
         ' appends each section.
         AsetaAnalyysiOsa("kokonaisarvio", LaskeKokonaisarvio(kokonaisTulos, lvpros, selviytyiKuukausia))
-        AsetaAnalyysiOsa("sijainti_arvio", LaSkeSijaintiArvio())
-        AsetaAnalyysiOsa("talous_arvio", LaSkeTalousArvio(kokonaisLV, kokonaisTulos, vuositulokset))
+        AsetaAnalyysiOsa("sijainti_arvio", LaskeSijaintiArvio())
+        AsetaAnalyysiOsa("talous_arvio", LaskeTalousArvio(kokonaisLV, kokonaisTulos, vuositulokset))
         AsetaAnalyysiOsa("hyg_arvio", LaskeHygieniaArvio(hygieniaLaskuri, yleisinHyg))
-        AsetaAnalyysiOsa("toisin", LaSkeMitaToisin(kokonaisTulos, lvpros, yleisinHyg, selviytyiKuukausia))
+        AsetaAnalyysiOsa("toisin", LaskeMitaToisin(kokonaisTulos, lvpros, yleisinHyg, selviytyiKuukausia))
         AsetaAnalyysiOsa("opit", LaskeOpit(kokonaisTulos, selviytyiKuukausia, lvpros))
 
         Dim pisteet As Integer = LaskePisteet(kokonaisTulos, lvpros, selviytyiKuukausia, _peli.MaineIndeksi, yleisinHyg)
@@ -873,7 +873,7 @@ Public Class LoppuAnalyysiForm
         Return sb.ToString().TrimEnd()
     End Function
 
-    Private Function LaSkeSijaintiArvio() As String
+    Private Function LaskeSijaintiArvio() As String
         Dim sb As New System.Text.StringBuilder()
         Dim s = _peli.Sijainti
 
@@ -923,7 +923,7 @@ Public Class LoppuAnalyysiForm
         Return sb.ToString().TrimEnd()
     End Function
 
-    Private Function LaSkeTalousArvio(kokonaisLV As Double, kokonaisTulos As Double,
+    Private Function LaskeTalousArvio(kokonaisLV As Double, kokonaisTulos As Double,
                                     vuositulokset() As Double) As String
         Dim sb As New System.Text.StringBuilder()
         Dim kulut = CalcEngine.LaskeKiinteätKulut(_peli.Perustiedot, -1.0)
@@ -1106,7 +1106,7 @@ Public Class LoppuAnalyysiForm
         Return sb.ToString().TrimEnd()
     End Function
 
-    Private Function LaSkeMitaToisin(kokonaisTulos As Double, lvpros As Double,
+    Private Function LaskeMitaToisin(kokonaisTulos As Double, lvpros As Double,
                                    yleisinHygTaso As String, selviytyiKk As Integer) As String
         Dim sb As New System.Text.StringBuilder()
 
