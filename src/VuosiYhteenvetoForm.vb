@@ -884,10 +884,9 @@ Public Class VuosiYhteenvetoForm
         If MessageBox.Show("Haluatko lopettaa simulaation kesken?" & vbLf &
                            "Siirry silti loppuanalyysiin?",
                            "Lopeta simulaatio", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
-            ' The second argument is True only when KassaYhteensa is above 0. The normal end at
-            ' 852 always passes True.
-            Dim kassaVaru = _peli.KassaYhteensa
-            Dim loppuLomake = New LoppuAnalyysiForm(_peli, kassaVaru > 0)
+            ' The second argument is True only when KassaYhteensa is above 0. The normal end in
+            ' BtnJatka_Click always passes True.
+            Dim loppuLomake = New LoppuAnalyysiForm(_peli, _peli.KassaYhteensa > 0)
             loppuLomake.Show()
             Hide()
         End If
