@@ -77,10 +77,10 @@ Partial Public Module CalcEngine
         Dim kausiKerroin As Double = LaskeKausiKerroin(sijainti, vuosi, kuukausi)
         ' Reputation factor spans 0.25–1.40, service 0.5–1.25 and dwell 0.6–1.3. Inputs are not
         ' clamped here, so values outside 0–100 stretch these ranges.
-        Dim maineKerroin As Double = 0.25 + peli.MaineIndeksi / 100.0 * MAINE_KYSYNTA_LISA
+        Dim maineKerroin As Double = MAINE_KYSYNTA_POHJA + peli.MaineIndeksi / 100.0 * MAINE_KYSYNTA_LISA
         Dim palveluKerroin As Double = 0.5 + peli.Palvelutaso / 100.0 * 0.75
         Dim kantaAsiakkaat As Double = peli.KantaAsiakasKerroin
-        Dim oleskeluKerroin As Double = 0.6 + sijainti.OleskeluPotentiaali / 100.0 * OLESKELU_LISA
+        Dim oleskeluKerroin As Double = OLESKELU_POHJA + sijainti.OleskeluPotentiaali / 100.0 * OLESKELU_LISA
         Dim kysynta As Double = perusKysynta * kausiKerroin * maineKerroin * palveluKerroin * kantaAsiakkaat * oleskeluKerroin
         If satunnainen Then
             ' Random variation is ±10 %.
@@ -109,7 +109,7 @@ Partial Public Module CalcEngine
         ' Service 0–100 maps capacity to 55–100 % and reputation maps it to 80–100 %. Service 50
         ' and reputation 50 give 0.775 × 0.9 ≈ 0.70.
         Dim palveluKerroin As Double = PALVELUKAPASITEETTI_POHJA + Math.Max(0.0, Math.Min(100.0, palvelutaso)) / 100.0 * PALVELUKAPASITEETTI_LISA
-        Dim maineKerroin As Double = 0.8 + Math.Max(0.0, Math.Min(100.0, maineIndeksi)) / 100.0 * 0.2
+        Dim maineKerroin As Double = MAINEKAPASITEETTI_POHJA + Math.Max(0.0, Math.Min(100.0, maineIndeksi)) / 100.0 * MAINEKAPASITEETTI_LISA
         Return LaskeKapasiteetti(perustiedot, kuukausi) * palveluKerroin * maineKerroin
     End Function
 
@@ -355,7 +355,7 @@ Partial Public Module CalcEngine
         Dim T As New KuljetusLaskelma()
         Dim saliAsiakkaat = saliIlmanKuljetusta
         T.SaliAsiakkaat = saliAsiakkaat
-        Dim keittionKapasiteetti As Double = Math.Max(1.0, tehollinenKapasiteetti * 1.25)
+        Dim keittionKapasiteetti As Double = Math.Max(1.0, tehollinenKapasiteetti * KEITTIO_KAPASITEETTI_KERROIN)
         T.KeittionKuormitus = saliAsiakkaat / keittionKapasiteetti
 
         ' With delivery off, only the dining load is set and guests stay unchanged.
@@ -392,8 +392,8 @@ Partial Public Module CalcEngine
         ' Above 90 % load the kitchen congests. Example: load 1.0 gives a 10 point service penalty
         ' and 6 % fewer dining guests. The penalty caps at 20 points and the loss at 12 % once
         ' load reaches 1.1.
-        If T.KeittionKuormitus > 0.9 Then
-            Dim ruuhka = T.KeittionKuormitus - 0.9
+        If T.KeittionKuormitus > KEITTIO_KUORMITUS_RAJA Then
+            Dim ruuhka = T.KeittionKuormitus - KEITTIO_KUORMITUS_RAJA
             T.PalvelutasoHaitta = Math.Min(20.0, ruuhka * 100.0)
             JaljelleJaava *= 1.0 - Math.Min(VIITE_KATE_POIKKEUKSELLINEN, ruuhka * 0.6)
             ' Reputation is harmed only when load exceeds full capacity.

@@ -461,7 +461,7 @@ Public Class KuljetusForm
         AsetaEuro(lblKkNetto, r.NettoEur)
         ' Load is a fraction: 0.93 shows as "93 %" and turns red above 0.9.
         lblKkKuormitus.Text = (r.KeittionKuormitus * 100).ToString("N0") & " %"
-        lblKkKuormitus.ForeColor = If(r.KeittionKuormitus > 0.9, Color.FromArgb(160, 30, 30), Color.FromArgb(20, 100, 50))
+        lblKkKuormitus.ForeColor = If(r.KeittionKuormitus > KEITTIO_KUORMITUS_RAJA, Color.FromArgb(160, 30, 30), Color.FromArgb(20, 100, 50))
 
         lblVinkit.Text = LaskeVinkit(s, er, r)
     End Sub
@@ -493,7 +493,7 @@ Public Class KuljetusForm
         If s.KannibalisaatioProsentti >= 40 Then
             sb.AppendLine("⚠ Iso osa tilaajista olisi syönyt salissa — heiltä menetetään myös juomamyynti.")
         End If
-        If k.KeittionKuormitus > 0.9 Then
+        If k.KeittionKuormitus > KEITTIO_KUORMITUS_RAJA Then
             sb.AppendLine("⚠ Keittiö ruuhkautuu: palvelutaso ja maine kärsivät. Rajaa toimituspäiviä tai lisää henkilöstöä.")
         End If
         If s.TilausKeskiostos < 12 Then

@@ -742,7 +742,7 @@ Partial Public Class KuukausiForm
             $"Arvio: n. {kuljetus.Tilaukset:N0} tilausta, salista siirtyy n. {kuljetus.SaliMenetys:N0} asiakasta, " &
             $"nettovaikutus n. {If(kuljetus.NettoEur >= 0, "+", "")}{kuljetus.NettoEur:N0} €, " &
             $"keittiö {kuljetus.KeittionKuormitus * 100.0:N0} %." &
-            If(kuljetus.KeittionKuormitus > 0.9, vbLf &
+            If(kuljetus.KeittionKuormitus > KEITTIO_KUORMITUS_RAJA, vbLf &
                "⚠ Keittiö ruuhkautuu — rajaa päiviä tai lisää henkilöstöä.", "")
     End Sub
 
