@@ -105,8 +105,8 @@ Public Class PerustamisForm
         ' Item order is a contract. AsetaOletusarvot selects by index, the draft stores
         ' KonseptiIndeksi, and CalcEngine.KonseptiIndeksi maps this text. Reordering or renaming
         ' items changes what those indices point to.
-        cmbKonsepti.Items.AddRange(CType({"Fine dining / à la carte", "Lounasravintola",
-            "Kahvila-ravintola", "Perheravintola", "Pikaruoka / take away", "Tapas / bar-konsepti"}, Object()))
+        cmbKonsepti.Items.AddRange({"Fine dining / à la carte", "Lounasravintola",
+            "Kahvila-ravintola", "Perheravintola", "Pikaruoka / take away", "Tapas / bar-konsepti"})
         cmbKonsepti.SelectedIndex = 0
         ' Aukioloaika konseptin oletukseksi (aukioloaika vaikuttaa kulurakenteeseen, v1.6)
         AddHandler cmbKonsepti.SelectedIndexChanged, AddressOf KonseptiMuuttui
@@ -665,11 +665,10 @@ Public Class PerustamisForm
     End Sub
 
     Private Sub BtnEdellinen_Click(sender As Object, e As EventArgs)
-        Dim s As SijaintiProfiili : s = _sijainti
         ' The next form is shown before Close. It is therefore already visible when OnFormClosed
         ' calls Sovellus.SuljeJosEiNakyviaLomakkeita. The draft is saved first so that returning
         ' to this step restores the entered values.
-        TallennaLuonnos() : DirectCast(New SijaintiForm(s, True), Form).Show() : Close()
+        TallennaLuonnos() : Call New SijaintiForm(_sijainti, True).Show() : Close()
     End Sub
 
     Private Sub BtnSeuraava_Click(sender As Object, e As EventArgs)
