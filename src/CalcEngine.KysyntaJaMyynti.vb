@@ -134,8 +134,7 @@ Partial Public Module CalcEngine
         ' Each term is at least 1, so the divisor is at least 572. 60 seats give 286 × (1 + 1.2) =
         ' 629.2.
         Dim vuoroJakaja = 286.0 * (Math.Max(1.0, paikat / 60) + Math.Max(1.0, paikat / 50))
-        Dim kiinnitettyTarve = paikat * HENKILOSTO_MIN_PER_PAIKKA * (vuorot(0) + vuorot(1)) / Math.Max(1.0, vuoroJakaja)
-        Return kiinnitettyTarve
+        Return paikat * HENKILOSTO_MIN_PER_PAIKKA * (vuorot(0) + vuorot(1)) / Math.Max(1.0, vuoroJakaja)
     End Function
 
     ' Suositeltu tuntityö kiinteiden palkkojen lisäksi tavoitellun palvelutason saavuttamiseksi
