@@ -1110,7 +1110,7 @@ Public Class LoppuAnalyysiForm
                                    yleisinHygTaso As String, selviytyiKk As Integer) As String
         Dim sb As New System.Text.StringBuilder()
 
-        Dim kiinteätKulut1 = CalcEngine.LaskeKiinteätKulut(_peli.Perustiedot, -1.0)
+        Dim kiinteätKulut = CalcEngine.LaskeKiinteätKulut(_peli.Perustiedot, -1.0)
         Dim kannattavuusOngelma As Boolean = CalcEngine.OnKannattavuusOngelma(_peli.KuukausiHistoria)
         Dim henkilöstöOsuus As Double = CalcEngine.HenkilostokuluOsuus(_peli)
         ' Only one of these four leading explanations is used. The profitability problem wins, and
@@ -1161,7 +1161,7 @@ Public Class LoppuAnalyysiForm
             sb.AppendLine($"  taloudellinen riski.")
         End If
 
-        If kiinteätKulut1("Vuokra") / Math.Max(1, kiinteätKulut1("Yhteensa")) > 0.3 Then
+        If kiinteätKulut("Vuokra") / Math.Max(1, kiinteätKulut("Yhteensa")) > 0.3 Then
             sb.AppendLine($"• Vuokra oli liian suuri osuus kuluista. Tiukempi")
             sb.AppendLine($"  vuokraneuvottelu tai edullisempi tila olisi")
             sb.AppendLine($"  parantanut kannattavuutta merkittävästi.")
